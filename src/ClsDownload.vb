@@ -131,6 +131,7 @@ Cmp:
     ''' </summary>
     Private Sub DownloadCompleted_(ByVal Index As Long, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles Me.DownloadCompleted
         If Me.AbortDownLoadF Then Exit Sub
+        If e.UserState = True Then Suc(Index) = True
         If e.UserState = False Then
             Me.AbortDownloadFile()
             RaiseEvent DownloadAllCompleted(e)
@@ -299,6 +300,7 @@ Cmp:
                     If .Timeout <> 5000 Then .Timeout = 5000
                     ' AddRange is inclusive: Range 0 and Lenth 1000 request bytes 0 to 999.
                     .AddRange(DR.Range, DR.Range + DR.Lenth - 1)
+                    If Cookie <> "" Then .Headers.Add(HttpRequestHeader.Cookie, Cookie)
                 End With
                 DR.HH = CType(FileHwReq.GetResponse(), HttpWebResponse)
                 If DR.HH.GetResponseStream.ReadTimeout <> 5000 Then DR.HH.GetResponseStream.ReadTimeout = 5000
