@@ -20,7 +20,7 @@ Module BaseAuto
                     Str.Enqueue(X86Java8Url)
                 End If
         End Select
-        Str.Enqueue(".minecraft\temp\javasetup.exe")
+        Str.Enqueue(".minecraft/temp/javasetup.exe")
         Dim Down As New FrmDownLoad(Str, "java", AddressOf setupjava)
         Down.Start()
         Return Down.Suc
@@ -30,16 +30,16 @@ Module BaseAuto
         Down.BackgroundWorker1.ReportProgress("-1", LangStr(38).Replace("%1", "jre7update71"))
         Dim Pc As New Process
         Dim file As FileStream = Nothing
-        If My.Computer.FileSystem.FileExists(".minecraft\temp\1.log") Then My.Computer.FileSystem.DeleteFile(".minecraft\temp\1.log")
+        If My.Computer.FileSystem.FileExists(".minecraft/temp/1.log") Then My.Computer.FileSystem.DeleteFile(".minecraft/temp/1.log")
         With Pc.StartInfo
             .Arguments = "/s /l .minecraft\temp\1.log"
             .CreateNoWindow = True
-            .FileName = ".minecraft\temp\javasetup.exe"
+            .FileName = ".minecraft/temp/javasetup.exe"
             .RedirectStandardOutput = True
             .UseShellExecute = False
         End With
         Try
-            file = New FileStream(".minecraft\temp\1.log", FileMode.OpenOrCreate, FileAccess.Read, FileShare.ReadWrite)
+            file = New FileStream(".minecraft/temp/1.log", FileMode.OpenOrCreate, FileAccess.Read, FileShare.ReadWrite)
             Pc.Start()
             Pc.BeginOutputReadLine()
             Dim Strs() As Byte

@@ -119,10 +119,10 @@ Module BaseJSON
         rt.JSONPath = JsonPath
 
         ' The path is relative to the current working directory.
-        If Not My.Computer.FileSystem.FileExists(".minecraft\assets\indexes\" + rt.Assets + ".json") Then
+        If Not My.Computer.FileSystem.FileExists(".minecraft/assets/indexes/" + rt.Assets + ".json") Then
             rt.Virtual = BaseMain.Virtual.NotExist
         Else
-            Dim ProcessResult As Boolean = resources.ProcessResFile(rt.Assets, My.Computer.FileSystem.ReadAllText(".minecraft\assets\indexes\" + rt.Assets + ".json"), True)
+            Dim ProcessResult As Boolean = resources.ProcessResFile(rt.Assets, My.Computer.FileSystem.ReadAllText(".minecraft/assets/indexes/" + rt.Assets + ".json"), True)
             If ProcessResult = False Then
                 rt.Virtual = BaseMain.Virtual.False
             ElseIf ProcessResult = goon Then
@@ -255,7 +255,7 @@ Module BaseJSON
                             If Native.exclude Is Nothing Then
                                 ReDim Preserve Native.exclude(0)
                             Else
-                                ReDim Preserve Native.exclude(Native.exclude.Length + 1)
+                                ReDim Preserve Native.exclude(Native.exclude.Length)
                             End If
                             Native.exclude(UBound(Native.exclude)) = NativeObj.Values(i).Arrays.Values(j).Strings
                     End Select
@@ -266,7 +266,7 @@ Module BaseJSON
 
     ''' <summary>
     ''' Turns a "group:artifact:version" name into a relative jar path. For example,
-    ''' "org.lwjgl:lwjgl:2.9.0" gives org\lwjgl\lwjgl\2.9.0\lwjgl-2.9.0.jar. A name without a colon
+    ''' "org.lwjgl:lwjgl:2.9.0" gives org/lwjgl/lwjgl/2.9.0/lwjgl-2.9.0.jar. A name without a colon
     ''' makes UBound(s1) - 1 equal -1 and throws.
     ''' </summary>
     Friend Function GetPath(Path As String) As String
@@ -275,13 +275,13 @@ Module BaseJSON
         Dim j, i As Integer
         Dim s2() As String = s1(0).Split(".")
         For i = 0 To UBound(s2) Step +1
-            str.Append(s2(i)).Append("\")
+            str.Append(s2(i)).Append("/")
         Next
         For j = 1 To UBound(s1) Step +1
-            str.Append(s1(j)).Append("\")
+            str.Append(s1(j)).Append("/")
         Next
         ' The file name always uses the last two parts, so a four-part name a.b:c:1.0:x gives
-        ' a\b\c\1.0\x\1.0-x.jar.
+        ' a/b/c/1.0/x/1.0-x.jar.
         str.Append(s1(UBound(s1) - 1) + "-" + s1(UBound(s1)) + ".jar")
         Return str.ToString
     End Function

@@ -222,9 +222,9 @@ Module BaseMain
 
 
     Friend Function IIfPath(ByVal Path As String) As String
-        ' Guarantees a trailing backslash: "C:\Java" becomes "C:\Java\", while "C:\Java\" is left
+        ' Guarantees a trailing slash: "C:/Java" becomes "C:/Java/", while "C:/Java/" is left
         ' unchanged.
-        Return IIf(Right(Path, 1) = "\", Path, Path & "\")
+        Return IIf(Right(Path, 1) = "/", Path, Path & "/")
     End Function
     Friend Sub Init()
         mypath = IIfPath(My.Application.Info.DirectoryPath)
@@ -391,8 +391,8 @@ Module BaseMain
             If Value.Trim = "" Then
                 Return New _JavaInfo("", "")
             End If
-            If My.Computer.FileSystem.FileExists(IIfPath(Value) & "bin\javaw.exe") = True Then
-                Return New _JavaInfo(IIfPath(Value) & "bin\javaw.exe", Version)
+            If My.Computer.FileSystem.FileExists(IIfPath(Value) & "bin/javaw.exe") = True Then
+                Return New _JavaInfo(IIfPath(Value) & "bin/javaw.exe", Version)
             Else
                 Return New _JavaInfo("BadFile", Version)
             End If

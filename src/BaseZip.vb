@@ -4,10 +4,10 @@ Module BaseZip
         UnzipNatives = True
         Dim ArchX As BaseMain.PROCESSORState = BaseMain.X
         If ArchX = BaseMain.PROCESSORState.Err Then ArchX = BaseMain.PROCESSORState.X64
-        If My.Computer.FileSystem.DirectoryExists(".minecraft\Native") Then
+        If My.Computer.FileSystem.DirectoryExists(".minecraft/Native") Then
             Try
-                My.Computer.FileSystem.DeleteDirectory(".minecraft\Native", FileIO.DeleteDirectoryOption.DeleteAllContents)
-                My.Computer.FileSystem.CreateDirectory(".minecraft\Native")
+                My.Computer.FileSystem.DeleteDirectory(".minecraft/Native", FileIO.DeleteDirectoryOption.DeleteAllContents)
+                My.Computer.FileSystem.CreateDirectory(".minecraft/Native")
             Catch ex As Exception
                 Return True
             End Try
@@ -40,10 +40,10 @@ Module BaseZip
 
             End If
 ContinueCheck:
-            If Not My.Computer.FileSystem.FileExists(".minecraft\libraries\" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar")) Then
+            If Not My.Computer.FileSystem.FileExists(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar")) Then
                 Dim DLQueue As New Queue()
                 DLQueue.Enqueue("https://libraries.minecraft.net/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"))
-                DLQueue.Enqueue(".minecraft\libraries\" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"))
+                DLQueue.Enqueue(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"))
                 Dim _Download As New FrmDownLoad(DLQueue, "libraries", Nothing)
                 _Download.Start()
                 If _Download.IsAbort Then
@@ -55,21 +55,21 @@ ContinueCheck:
             Dim UNZXIP As New ClsZip
             Dim e As String
             Try
-                UNZXIP.Unzip(".minecraft\libraries\" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"), ".minecraft\Native", ClsZip.Mode.Unzip)
+                UNZXIP.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip)
             Catch ex As Exception
             End Try
             For Each e In Native.Native.exclude
-                If Right(e.Replace("/", "\"), 1) = "\" Then
+                If Right(e, 1) = "/" Then
                     Try
-                        If IsInsideNative(e.Replace("/", "\")) AndAlso My.Computer.FileSystem.DirectoryExists(".minecraft\Native\" & e.Replace("/", "\")) Then
-                            My.Computer.FileSystem.DeleteDirectory(".minecraft\Native\" & e.Replace("/", "\"), FileIO.DeleteDirectoryOption.DeleteAllContents)
+                        If IsInsideNative(e) AndAlso My.Computer.FileSystem.DirectoryExists(".minecraft/Native/" & e) Then
+                            My.Computer.FileSystem.DeleteDirectory(".minecraft/Native/" & e, FileIO.DeleteDirectoryOption.DeleteAllContents)
                         End If
                     Catch ex As Exception
                     End Try
                 Else
                     Try
-                        If IsInsideNative(e.Replace("/", "\")) AndAlso My.Computer.FileSystem.FileExists(".minecraft\Native\" & e.Replace("/", "\")) Then
-                            My.Computer.FileSystem.DeleteFile(".minecraft\Native\" & e.Replace("/", "\"))
+                        If IsInsideNative(e) AndAlso My.Computer.FileSystem.FileExists(".minecraft/Native/" & e) Then
+                            My.Computer.FileSystem.DeleteFile(".minecraft/Native/" & e)
                         End If
                     Catch ex As Exception
                     End Try
@@ -79,8 +79,8 @@ ContinueCheck:
         Return True
     End Function
     Private Function IsInsideNative(ByVal relPath As String) As Boolean
-        Dim baseFull As String = Path.GetFullPath(".minecraft\Native").TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim full As String = Path.GetFullPath(".minecraft\Native\" & relPath)
+        Dim baseFull As String = Path.GetFullPath(".minecraft/Native").TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Dim full As String = Path.GetFullPath(".minecraft/Native/" & relPath)
         Return full.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase)
     End Function
 End Module

@@ -21,23 +21,23 @@ Public Class Diagnosis
         Dim fStr As String = ""
         Try
             '读取forge日志文件
-            If My.Computer.FileSystem.DirectoryExists(".\.minecraft" + LauncherPath + "crash-reports\") Then
+            If My.Computer.FileSystem.DirectoryExists("./.minecraft" + LauncherPath + "crash-reports/") Then
                 ' Each pass replaces fStr, so only the text of the last file GetFiles returns is
                 ' kept.
-                For Each fileN As String In My.Computer.FileSystem.GetFiles(".\.minecraft" + LauncherPath + "crash-reports\")
+                For Each fileN As String In My.Computer.FileSystem.GetFiles("./.minecraft" + LauncherPath + "crash-reports/")
                     fStr = My.Computer.FileSystem.ReadAllText(fileN, Encoding.Default)
                 Next
             End If
-            If My.Computer.FileSystem.FileExists(".minecraft\ForgeModLoader-client-0.log") Then
+            If My.Computer.FileSystem.FileExists(".minecraft/ForgeModLoader-client-0.log") Then
                 ' This assigns rather than appends, so any crash-report text read above is dropped
                 ' when this log exists.
-                fStr = My.Computer.FileSystem.ReadAllText(".minecraft\ForgeModLoader-client-0.log", Encoding.Default)
+                fStr = My.Computer.FileSystem.ReadAllText(".minecraft/ForgeModLoader-client-0.log", Encoding.Default)
             End If
-            If My.Computer.FileSystem.FileExists(".minecraft\logs\latest.log") Then
-                fStr = fStr + My.Computer.FileSystem.ReadAllText(".minecraft\logs\latest.log", Encoding.Default)
+            If My.Computer.FileSystem.FileExists(".minecraft/logs/latest.log") Then
+                fStr = fStr + My.Computer.FileSystem.ReadAllText(".minecraft/logs/latest.log", Encoding.Default)
             End If
-            If My.Computer.FileSystem.FileExists(".minecraft\logs\fml-client-latest.log") Then
-                fStr = fStr + My.Computer.FileSystem.ReadAllText(".minecraft\logs\fml-client-latest.log", Encoding.Default)
+            If My.Computer.FileSystem.FileExists(".minecraft/logs/fml-client-latest.log") Then
+                fStr = fStr + My.Computer.FileSystem.ReadAllText(".minecraft/logs/fml-client-latest.log", Encoding.Default)
             End If
         Catch ex As Exception
             ' Any read failure replaces all gathered log text with this marker.

@@ -42,21 +42,21 @@ Public Class Frmmain
                 Case FileType.Zip
                     Dim q As New Queue
                     q.Enqueue(UpdateInfo.UpdateInfo(0).FileUrl)
-                    q.Enqueue(".minecraft\temp\MCBN\Update.zip")
+                    q.Enqueue(".minecraft/temp/MCBN/Update.zip")
                     Dim d As New FrmDownLoad(q, "libraries", Nothing)
                     d.Start()
 
 
                     If d.Suc Then
                         Dim eX As New ClsZip
-                        If eX.Unzip(".minecraft\temp\MCBN\Update.zip",
-                                    ".minecraft\temp\MCBN\Update\", ClsZip.Mode.Unzip) Then
+                        If eX.Unzip(".minecraft/temp/MCBN/Update.zip",
+                                    ".minecraft/temp/MCBN/Update/", ClsZip.Mode.Unzip) Then
 
                             Dim l As New Process
                             With l.StartInfo
                                 .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                                 .Arguments = "update"
-                                .FileName = ".\.minecraft\temp\MCBN\Update\MCLauncherBNLite.exe"
+                                .FileName = "./.minecraft/temp/MCBN/Update/MCLauncherBNLite.exe"
 
                             End With
 
@@ -75,7 +75,7 @@ Public Class Frmmain
 
                     Dim q As New Queue
                     q.Enqueue(UpdateInfo.UpdateInfo(0).FileUrl)
-                    q.Enqueue(".minecraft\temp\MCBN\MCLauncherBNLite.exe")
+                    q.Enqueue(".minecraft/temp/MCBN/MCLauncherBNLite.exe")
                     Dim d As New FrmDownLoad(q, "libraries", Nothing)
 
                     d.Start()
@@ -86,7 +86,7 @@ Public Class Frmmain
                         With l.StartInfo
                             .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                             .Arguments = "update"
-                            .FileName = ".\.minecraft\temp\MCBN\MCLauncherBNLite.exe"
+                            .FileName = "./.minecraft/temp/MCBN/MCLauncherBNLite.exe"
 
                         End With
 
@@ -143,6 +143,8 @@ Public Class Frmmain
         Me.Enabled = False
 
 
+        Mc_Path = MC_Info(ComBoBox.SelectedIndex).Path
+        Mc_Args = MC_Info(ComBoBox.SelectedIndex).Args
         Try
 
 
@@ -176,18 +178,16 @@ Public Class Frmmain
         End If
 
 
-        Mc_Path = MC_Info(ComBoBox.SelectedIndex).Path
-        Mc_Args = MC_Info(ComBoBox.SelectedIndex).Args
 
 
         If MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.old Then
-            If My.Computer.FileSystem.FileExists(".minecraft\assets\indexes\" +
+            If My.Computer.FileSystem.FileExists(".minecraft/assets/indexes/" +
                                                  MC_Info(ComBoBox.SelectedIndex).Assets + ".json") = False _
                 Then
                 Dim q As New Queue
                 q.Enqueue("http://s3.amazonaws.com/Minecraft.Download/indexes/" &
                           MC_Info(ComBoBox.SelectedIndex).Assets & ".json")
-                q.Enqueue(".minecraft\assets\indexes\" &
+                q.Enqueue(".minecraft/assets/indexes/" &
                           MC_Info(ComBoBox.SelectedIndex).Assets & ".json")
                 Dim d As New FrmDownLoad(q, "MineCraft", Nothing)
 
@@ -206,7 +206,7 @@ Public Class Frmmain
                 My.Application.DoEvents()
                 Dim z As Boolean = ProcessResFile(MC_Info(ComBoBox.SelectedIndex).Assets,
                                                   My.Computer.FileSystem.ReadAllText(
-                                                      ".minecraft\assets\indexes\" &
+                                                      ".minecraft/assets/indexes/" &
                                                       MC_Info(ComBoBox.SelectedIndex).Assets & ".json"), True)
                 If z = False Then
                     MC_Info(ComBoBox.SelectedIndex).Virtual = Virtual.[False]
@@ -273,15 +273,15 @@ EndLaunch:
 
         MC_Info.Clear()
 
-        If My.Computer.FileSystem.DirectoryExists(".minecraft\") = False Then
-            My.Computer.FileSystem.CreateDirectory(".minecraft\")
+        If My.Computer.FileSystem.DirectoryExists(".minecraft/") = False Then
+            My.Computer.FileSystem.CreateDirectory(".minecraft/")
 
         End If
 
 
         Dim Ite As Long
 
-        If My.Computer.FileSystem.FileExists(".minecraft\bin\minecraft.jar") Then
+        If My.Computer.FileSystem.FileExists(".minecraft/bin/minecraft.jar") Then
             '<= Ver 1.5
             Ite = ComBoBox.Items.Add(LangStr(25) & "(.minecraft\bin)")
             MC_Info.Add(New _MC_info)
@@ -290,20 +290,20 @@ EndLaunch:
         End If
 
 
-        If My.Computer.FileSystem.DirectoryExists(".minecraft\versions\") = False Then
+        If My.Computer.FileSystem.DirectoryExists(".minecraft/versions/") = False Then
             MsgBox(LangStr(26))
 
             Exit Sub
         End If
 
-        For Each Dir As String In My.Computer.FileSystem.GetDirectories(".minecraft\versions\", FileIO.SearchOption.SearchTopLevelOnly)
+        For Each Dir As String In My.Computer.FileSystem.GetDirectories(".minecraft/versions/", FileIO.SearchOption.SearchTopLevelOnly)
             ' Ver > 1.5
 
             For Each Dir_String In My.Computer.FileSystem.GetDirectories(Dir)
                 If InStr(Dir_String, ".minecraft", CompareMethod.Text) > 0 Then
                     If _
                         My.Computer.FileSystem.FileExists(
-                            Dir_String & "\bin\minecraft.jar") Then
+                            Dir_String & "/bin/minecraft.jar") Then
                         Ite =
                             ComBoBox.Items.Add(LangStr(25) &
                                              My.Computer.FileSystem.GetDirectoryInfo(Dir).Name)
@@ -328,20 +328,20 @@ EndLaunch:
                 MC_Info(Ite).Name = My.Computer.FileSystem.GetDirectoryInfo(Dir).Name
                 MC_Info(Ite).Args = ""
                 If My.Computer.FileSystem.FileExists(My.Computer.FileSystem.GetFileInfo(JsonPath).DirectoryName &
-                                                     "\MCBN.ini") Then
+                                                     "/MCBN.ini") Then
                     MC_Info(Ite).Args = GetArgs(
                         My.Computer.FileSystem.ReadAllText(My.Computer.FileSystem.GetFileInfo(JsonPath).DirectoryName _
-                                                           & "\MCBN.ini"))
+                                                           & "/MCBN.ini"))
                 End If
 
             End If
         Next
 
-        If My.Computer.FileSystem.FileExists(".minecraft\launcher_profiles.json") = False Then
+        If My.Computer.FileSystem.FileExists(".minecraft/launcher_profiles.json") = False Then
 
             Try
 
-                FileOpen(5, ".minecraft\launcher_profiles.json", OpenMode.Output)
+                FileOpen(5, ".minecraft/launcher_profiles.json", OpenMode.Output)
 
                 Dim pstr As String _
                     = "{" & _
@@ -447,21 +447,21 @@ EndLaunch:
 
                 Dim q As New Queue
                 q.Enqueue(NewUrl)
-                q.Enqueue(".minecraft\temp\MCBN\Update.zip")
+                q.Enqueue(".minecraft/temp/MCBN/Update.zip")
                 Dim d As New FrmDownLoad(q, "libraries", Nothing)
                 d.Start()
 
 
                 If d.Suc Then
                     Dim cZip As New ClsZip
-                    If cZip.Unzip(".minecraft\temp\MCBN\Update.zip",
-                                ".\", ClsZip.Mode.Unzip) Then
+                    If cZip.Unzip(".minecraft/temp/MCBN/Update.zip",
+                                "./", ClsZip.Mode.Unzip) Then
 
                         Dim l As New Process
                         With l.StartInfo
                             .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                             .Arguments = "updatesuc"
-                            .FileName = ".\MCLauncherBN.exe"
+                            .FileName = "./MCLauncherBN.exe"
 
                         End With
 
@@ -479,7 +479,7 @@ EndLaunch:
 
                 Dim q As New Queue
                 q.Enqueue(NewUrl)
-                q.Enqueue(".\MCLauncherBN.exe")
+                q.Enqueue("./MCLauncherBN.exe")
                 Dim d As New FrmDownLoad(q, "libraries", Nothing)
                 d.Start()
 
@@ -488,7 +488,7 @@ EndLaunch:
                     With l.StartInfo
                         .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                         .Arguments = "updatesuc"
-                        .FileName = ".\MCLauncherBN.exe"
+                        .FileName = "./MCLauncherBN.exe"
 
                     End With
                     l.Start()

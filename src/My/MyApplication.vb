@@ -9,8 +9,8 @@ Partial Class MyApplication
     End Sub
 
     Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As StartupEventArgs) Handles Me.Startup
-        If My.Computer.FileSystem.FileExists(".\lite.jpg") Then
-            Dim i As Image = Image.FromFile(".\lite.jpg")
+        If My.Computer.FileSystem.FileExists("./lite.jpg") Then
+            Dim i As Image = Image.FromFile("./lite.jpg")
             Frmmain.BackgroundImage = i
             Frmmain.Size = i.Size
         End If
@@ -19,9 +19,9 @@ Partial Class MyApplication
                 If My.Computer.FileSystem.FileExists(Process.GetCurrentProcess.MainModule.FileName.Replace("\.minecraft\temp\MCBN\Update", "")) Then
                     My.Computer.FileSystem.CurrentDirectory = Process.GetCurrentProcess.MainModule.FileName.Replace("\.minecraft\temp\MCBN\Update\MCLauncherBNLite.exe", "")
                 End If
-                If My.Computer.FileSystem.FileExists(".\MCLauncherBNLite.exe") Then
+                If My.Computer.FileSystem.FileExists("./MCLauncherBNLite.exe") Then
                     Try
-                        My.Computer.FileSystem.DeleteFile(".\MCLauncherBNLite.exe")
+                        My.Computer.FileSystem.DeleteFile("./MCLauncherBNLite.exe")
                     Catch ex As Exception
                         Thread.Sleep(100)
                         Try
@@ -30,11 +30,11 @@ Partial Class MyApplication
                                     t.Kill()
                                 End If
                             Next
-                            My.Computer.FileSystem.DeleteFile(".\MCLauncherBNLite.exe")
+                            My.Computer.FileSystem.DeleteFile("./MCLauncherBNLite.exe")
                         Catch ex0 As Exception
                             Thread.Sleep(100)
                             Try
-                                My.Computer.FileSystem.DeleteFile(".\MCLauncherBNLite.exe")
+                                My.Computer.FileSystem.DeleteFile("./MCLauncherBNLite.exe")
                             Catch ex1 As Exception
                                 MsgBox("升级失败！！" + vbCrLf + ex1.Message)
                                 End
@@ -42,12 +42,12 @@ Partial Class MyApplication
                         End Try
                     End Try
                 End If
-                My.Computer.FileSystem.CopyFile(Process.GetCurrentProcess.MainModule.FileName, ".\MCLauncherBNLite.exe")
+                My.Computer.FileSystem.CopyFile(Process.GetCurrentProcess.MainModule.FileName, "./MCLauncherBNLite.exe")
                 Dim p As New Process
                 With p.StartInfo
                     .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                     .Arguments = "updatesuc"
-                    .FileName = ".\MCLauncherBNLite.exe"
+                    .FileName = "./MCLauncherBNLite.exe"
                 End With
                 p.Start()
                 End
