@@ -163,13 +163,14 @@ Cmp:
             Me.FIAC += 1
             Me.FIA.Add(False)
             Me.FIA(FIAC) = True
+            Dim Slot As Long = FIAC
             Threading.ThreadPool.QueueUserWorkItem(Sub()
                                                        Dim Fs As New IO.FileStream(SavePath, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                                                        Fs.Position = Range
                                                        Fs.Write(Buf, 0, Length)
                                                        Fs.Flush()
                                                        Fs.Close()
-                                                       Me.FIA(FIAC) = False
+                                                       Me.FIA(Slot) = False
                                                    End Sub)
         End SyncLock
     End Sub
@@ -375,7 +376,7 @@ Cmp:
             Dr2.HH.Close()
             Bin = Ms.ToArray
             Ms.Close()
-            _WB(Dr2.SavePath, Bin, Dr2.Range, Dr2.Lenth)
+            _WB(Dr2.SavePath, Bin, Dr2.Range, Math.Min(Bin.Length, Dr2.Lenth))
             RaiseEvent DownloadCompleted(Dr2.Index, New System.ComponentModel.AsyncCompletedEventArgs(Nothing, False, True))
         Catch ex As Exception
             Try

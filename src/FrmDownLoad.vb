@@ -79,7 +79,7 @@ Public Class FrmDownLoad
         End If
     End Sub
     Private Sub FrmDownLoad_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        If e.CloseReason = CloseReason.UserClosing Then
+        If e.CloseReason = CloseReason.UserClosing AndAlso Visible Then
             If MsgBox(language.LangStr(10), MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Abort()
             Else
@@ -213,7 +213,8 @@ Public Class FrmDownLoad
     End Sub
 
     Private Sub BackgroundWorker1_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
-        ' Hide raises no FormClosing, so no confirmation prompt appears when work ends.
+        ' Mono raises FormClosing for a hidden modal form too; the form is no longer visible then,
+        ' so no confirmation prompt appears when work ends.
         Me.Hide()
     End Sub
     Private Sub Init_lang()

@@ -41,6 +41,7 @@ Module Kit
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\JavaSoft\Java Runtime Environment\1.8").SetValue("JavaHome", Jre)
         Directory.CreateDirectory(Www)
         Call New HttpStub.Server(Www, HttpPort).Start()
+        Call New UpdateStub.Server(Www).Start()
         WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", HttpPort) With {.BypassProxyOnLocal = True}
         lang_init()
         BaseMain.Init()
