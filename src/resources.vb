@@ -48,7 +48,8 @@ Module resources
         rt.inheritsIndex = -1
         If rt.inheritsFrom = "" Then Exit Sub
         For i As Integer = 0 To MC_Info.Count - 1
-            If MC_Info(i).Name = rt.inheritsFrom Then
+            ' A listed version keeps its folder name until it is analysed, and then has its id.
+            If MC_Info(i).Name = rt.inheritsFrom OrElse MC_Info(i).ID = rt.inheritsFrom Then
                 rt.inheritsIndex = i
                 Exit Sub
             End If

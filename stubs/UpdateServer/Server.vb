@@ -75,14 +75,19 @@ Public Class Server
         Dim File = Path.Combine(Folder, Parts(1) & ".txt")
         Dim Newer As New List(Of String)
         If IO.File.Exists(File) Then
-            Dim Asked As New Version(Parts(2))
+            Dim Asked = Numbers(Parts(2))
             For Each Line In IO.File.ReadAllLines(File)
                 If Line.Trim() = "" Then Continue For
-                If New Version(Line.Split(":"c)(0).Trim()) > Asked Then Newer.Add(Line)
+                If Numbers(Line.Split(":"c)(0)) > Asked Then Newer.Add(Line)
             Next
         End If
         If Newer.Count = 0 Then Return {0}
         Return Encoding.UTF8.GetBytes(String.Join(vbLf, Newer))
+    End Function
+
+    ' The leading numbers of a version such as "1.0.0+build".
+    Private Function Numbers(ByVal Text As String) As Version
+        Return New Version(Regex.Match(Text.Trim(), "^\d+(\.\d+){1,3}").Value)
     End Function
 
     ' "MCD:<product>:<version>:<lang>:<log and json...>"

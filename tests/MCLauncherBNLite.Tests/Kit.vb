@@ -28,6 +28,8 @@ Module Kit
         Directory.CreateDirectory(Dir & "/.minecraft")
         Environment.CurrentDirectory = Dir
         Boxes.Clear()
+        ' Under Mono a dialog after a message box of another thread can leave the main form disabled.
+        Main.Enabled = True
         Answer = "Yes"
         CancelDownloads = False
         Return Dir
@@ -61,7 +63,8 @@ Module Kit
                 Next
             ElseIf TypeOf f Is FrmDownLoad AndAlso CancelDownloads Then
                 Seen.Add(f)
-                CType(f, FrmDownLoad).Button1.PerformClick()
+                ' Clicked from the message loop: a message box in a timer's Tick would stop the timer.
+                f.BeginInvoke(New Action(AddressOf CType(f, FrmDownLoad).Button1.PerformClick))
             ElseIf TypeOf f Is Diagnosis AndAlso f.Modal Then
                 Seen.Add(f)
                 Boxes.Add(CType(f, Diagnosis).TextBox1.Text)

@@ -1,0 +1,26 @@
+Imports System.IO.Compression
+Public Class ZipTests
+    ''' <summary>Writes a zip holding each name with its own name as text.</summary>
+    Friend Shared Sub MakeZip(ByVal ZipPath As String, ParamArray Names() As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(ZipPath)))
+        Using z As ZipArchive = ZipFile.Open(ZipPath, ZipArchiveMode.Create)
+            For Each Name As String In Names
+                Using w As New StreamWriter(z.CreateEntry(Name).Open)
+                    w.Write(Name)
+                End Using
+            Next
+        End Using
+    End Sub
+
+    Friend Const NativeLib As String = "{""name"": ""n:nat:1.0"", ""natives"": {""linux"": ""natives-linux"", ""windows"": ""natives-windows""}, ""extract"": {""exclude"": [""META-INF/"", ""skip.txt""]}}"
+
+    <Fact>
+    Public Sub NativesAreUnpackedLessTheExcludedEntries()
+        Kit.NewGame()
+        MakeZip(".minecraft/libraries/n/nat/1.0/nat-1.0-natives-windows.jar", "lib.so", "META-INF/MANIFEST.MF", "skip.txt", "sub/keep.txt")
+        Kit.Put(".minecraft/Native/old.so")
+        Assert.True(UnzipNatives(json_analyse("{""id"": ""n"", ""libraries"": [" & NativeLib & "]}")))
+        Assert.Equal({"lib.so", "sub/keep.txt"}, Directory.GetFiles(".minecraft/Native", "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(".minecraft/Native/".Length)).OrderBy(Function(f) f))
+        Assert.Empty(Directory.GetDirectories(".minecraft/Native", "META-INF"))
+    End Sub
+End Class
