@@ -1,40 +1,18 @@
 ' Stands in for the game's download servers: a small HTTP/1.1 file server on 127.0.0.1
 ' that serves files of a folder, for plain paths and for absolute URIs as a proxy gets them.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
 Public Class Server
-    Private ReadOnly Root As String, Port As Integer, NoLength As Boolean
-    Private Listener As TcpListener
+    Inherits Listener
+    Private ReadOnly Root As String, NoLength As Boolean
 
     Public Sub New(ByVal Root As String, ByVal Port As Integer, Optional ByVal NoLength As Boolean = False)
-        Me.Root = Path.GetFullPath(Root) : Me.Port = Port : Me.NoLength = NoLength
-    End Sub
-
-    Public Sub Start()
-        Listener = New TcpListener(IPAddress.Loopback, Port)
-        Listener.Start()
-        Dim T As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        T.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        Listener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim Client = Listener.AcceptTcpClient()
-                Dim T As New Thread(Sub() Handle(Client)) With {.IsBackground = True}
-                T.Start()
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
+        MyBase.New(Port)
+        Me.Root = Path.GetFullPath(Root) : Me.NoLength = NoLength
     End Sub
 
     Private Shared Function ReadLine(ByVal S As Stream) As String
@@ -46,7 +24,7 @@ Public Class Server
         Loop
     End Function
 
-    Private Sub Handle(ByVal Client As TcpClient)
+    Protected Overrides Sub Handle(ByVal Client As TcpClient)
         Try
             Using Client
                 Dim S = Client.GetStream()
@@ -60,12 +38,9 @@ Public Class Server
                 Dim Method = Parts(0), Target = Parts(1)
                 ' "http://host/a/b" -> "/host/a/b"
                 If Target.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then Target = Target.Substring(6)
-                If Target.Contains("?") Then Target = Target.Remove(Target.IndexOf("?"c))
                 Dim File = Path.Combine(Root, Uri.UnescapeDataString(Target).TrimStart("/"c))
 
-                If Method <> "GET" AndAlso Method <> "HEAD" Then
-                    Send(S, "405 Method Not Allowed", 0, Nothing)
-                ElseIf Not IO.File.Exists(File) Then
+                If Not IO.File.Exists(File) Then
                     Send(S, "404 Not Found", 0, Nothing)
                 Else
                     Using F = IO.File.OpenRead(File)

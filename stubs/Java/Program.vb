@@ -16,10 +16,6 @@ Module Program
             End If
             I += 1
         Loop
-        If I >= args.Length Then
-            Console.WriteLine("Error: no main class given")
-            Return 1
-        End If
         Dim MainClass = args(I)
 
         For Each Entry In ClassPath

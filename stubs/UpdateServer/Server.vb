@@ -2,43 +2,21 @@
 ' Update: [N]"US:<product>:<version>:<lang>" -> newer lines of <Folder>/<product>.txt joined by LF, or a 0 byte.
 ' Diagnosis: [0]"MCD:<product>:<version>:<lang>:<log...>"[0] -> [8][L]"Found: <line>" or [6]"<text>"[0].
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
 Public Class Server
-    Private ReadOnly Folder As String, Port As Integer
-    Private Listener As TcpListener
+    Inherits Listener
+    Private ReadOnly Folder As String
 
     Public Sub New(ByVal Folder As String, Optional ByVal Port As Integer = 8)
-        Me.Folder = Folder : Me.Port = Port
+        MyBase.New(Port)
+        Me.Folder = Folder
     End Sub
 
-    Public Sub Start()
-        Listener = New TcpListener(IPAddress.Loopback, Port)
-        Listener.Start()
-        Dim T As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        T.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        Listener.Stop()
-    End Sub
-
-    Private Sub AcceptLoop()
-        Try
-            Do
-                Dim Client = Listener.AcceptTcpClient()
-                Dim T As New Thread(Sub() Handle(Client)) With {.IsBackground = True}
-                T.Start()
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
-    End Sub
-
-    Private Sub Handle(ByVal Client As TcpClient)
+    Protected Overrides Sub Handle(ByVal Client As TcpClient)
         Try
             Using Client
                 Dim S = Client.GetStream()
