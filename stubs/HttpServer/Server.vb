@@ -1,7 +1,10 @@
 ' Stands in for the game's download servers: a small HTTP/1.1 file server on 127.0.0.1
-' that serves files of a folder, for plain paths and for absolute URIs as a proxy gets them.
+' that serves files of a folder, for plain paths and for absolute URIs as a proxy gets them, and
+' for https through the proxy (CONNECT host:443) with the certificate cert.pfx beside this program.
 Imports System.IO
+Imports System.Net.Security
 Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -24,18 +27,37 @@ Public Class Server
         Loop
     End Function
 
+    ' The request line's method and target, and the Range header (Nothing where there is none).
+    Private Shared Function ReadRequest(ByVal S As Stream) As String()
+        Dim Parts = ReadLine(S).Split(" "c)
+        Dim Range As String = Nothing, H As String = ReadLine(S)
+        Do While H <> ""
+            If H.StartsWith("Range:", StringComparison.OrdinalIgnoreCase) Then Range = H.Substring(6).Trim()
+            H = ReadLine(S)
+        Loop
+        If Parts.Length < 2 Then Return Nothing
+        Return {Parts(0), Parts(1), Range}
+    End Function
+
     Protected Overrides Sub Handle(ByVal Client As TcpClient)
         Try
             Using Client
-                Dim S = Client.GetStream()
-                Dim Parts = ReadLine(S).Split(" "c)
-                Dim Range As String = Nothing, H As String = ReadLine(S)
-                Do While H <> ""
-                    If H.StartsWith("Range:", StringComparison.OrdinalIgnoreCase) Then Range = H.Substring(6).Trim()
-                    H = ReadLine(S)
-                Loop
-                If Parts.Length < 2 Then Exit Sub
-                Dim Method = Parts(0), Target = Parts(1)
+                Dim S As Stream = Client.GetStream()
+                Dim Request = ReadRequest(S)
+                If Request Is Nothing Then Exit Sub
+                Dim Host As String = ""
+                If Request(0) = "CONNECT" Then
+                    ' "CONNECT host:443": TLS inside the tunnel, then "GET /a/b" -> "/host/a/b"
+                    Host = "/" & Request(1).Split(":"c)(0)
+                    Dim Ok = Encoding.ASCII.GetBytes("HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
+                    S.Write(Ok, 0, Ok.Length)
+                    Dim Tls As New SslStream(S)
+                    Tls.AuthenticateAsServer(New X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cert.pfx"), ""))
+                    S = Tls
+                    Request = ReadRequest(S)
+                    If Request Is Nothing Then Exit Sub
+                End If
+                Dim Method = Request(0), Target = Host & Request(1), Range = Request(2)
                 ' "http://host/a/b" -> "/host/a/b"
                 If Target.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then Target = Target.Substring(6)
                 Dim File = Path.Combine(Root, Uri.UnescapeDataString(Target).TrimStart("/"c))

@@ -22,8 +22,9 @@ Public Class LaunchTests
         Kit.Put(".minecraft/versions/v16/v16.jar")
         Kit.Put(".minecraft/assets/indexes/idx.json", "{""virtual"": true, ""objects"": {}}")
         Kit.Put(".minecraft/assets/indexes/legacy.json", "{""objects"": {}}")
-        Kit.Put(".minecraft/libraries/a/lib/1.0/lib-1.0.jar")
-        ZipTests.MakeZip(".minecraft/libraries/n/nat/1.0/nat-1.0-natives-windows.jar", "lib.so")
+        ' The library without a url and the natives jar arrive over https through the stand-in.
+        Kit.Put(Kit.Www & "/libraries.minecraft.net/a/lib/1.0/lib-1.0.jar", "lib")
+        ZipTests.MakeZip(Kit.Www & "/libraries.minecraft.net/n/nat/1.0/nat-1.0-natives-windows.jar", "lib.so")
         Kit.Put(".minecraft/versions/leg/leg.json", "{""id"": ""leg"", ""processArguments"": ""legacy"", ""mainClass"": ""net.minecraft.client.Minecraft"", ""inheritsFrom"": ""v16"", ""libraries"": [{""name"": ""a:lib:1.0""}]}")
         Kit.Main.Show()
         Kit.Main.Scan_MC()

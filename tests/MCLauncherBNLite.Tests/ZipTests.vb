@@ -3,6 +3,7 @@ Public Class ZipTests
     ''' <summary>Writes a zip holding each name with its own name as text.</summary>
     Friend Shared Sub MakeZip(ByVal ZipPath As String, ParamArray Names() As String)
         Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(ZipPath)))
+        File.Delete(ZipPath)
         Using z As ZipArchive = ZipFile.Open(ZipPath, ZipArchiveMode.Create)
             For Each Name As String In Names
                 Using w As New StreamWriter(z.CreateEntry(Name).Open)
