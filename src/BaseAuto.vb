@@ -32,9 +32,9 @@ Module BaseAuto
         Dim file As FileStream = Nothing
         If My.Computer.FileSystem.FileExists(".minecraft/temp/1.log") Then My.Computer.FileSystem.DeleteFile(".minecraft/temp/1.log")
         With Pc.StartInfo
-            .Arguments = "/s /l .minecraft\temp\1.log"
+            .Arguments = "/s /l .minecraft/temp/1.log"
             .CreateNoWindow = True
-            .FileName = ".minecraft/temp/javasetup.exe"
+            .FileName = Path.GetFullPath(".minecraft/temp/javasetup.exe")
             .RedirectStandardOutput = True
             .UseShellExecute = False
         End With

@@ -322,7 +322,7 @@ Module BaseMain
                 If RegPath Is Nothing Then
                     If RegPath2 Is Nothing Then
                         DownJava()
-                        Return New _JavaState(True)
+                        Return Java
                     Else
                         Return New _JavaState(False, CheckReg(RegPath2))
                     End If
@@ -336,7 +336,7 @@ Module BaseMain
             Case Else
                 If RegPath Is Nothing Then
                     DownJava()
-                    Return New _JavaState(True)
+                    Return Java
                 Else
                     Return New _JavaState(False, CheckReg(RegPath))
                 End If

@@ -37,10 +37,7 @@ Module Kit
 
     Private Sub Start()
         Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo("en-US")
-        Dim Jre As String = Path.Combine(Path.GetTempPath, "mcbn-jre")
-        Directory.CreateDirectory(Jre & "/bin")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "javaw.exe"), Jre & "/bin/javaw.exe", True)
-        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\JavaSoft\Java Runtime Environment\1.8").SetValue("JavaHome", Jre)
+        RegisterJava()
         Directory.CreateDirectory(Www)
         Call New HttpStub.Server(Www, HttpPort).Start()
         Call New UpdateStub.Server(Www).Start()
@@ -50,6 +47,15 @@ Module Kit
         Ticker = New Timer With {.Interval = 100}
         AddHandler Ticker.Tick, AddressOf Tick
         Ticker.Start()
+    End Sub
+
+    ''' <summary>Registers the Java stand-in as the only Java, as BaseMain.Init then finds it.</summary>
+    Friend Sub RegisterJava()
+        Dim Jre As String = Path.Combine(Path.GetTempPath, "mcbn-jre")
+        Directory.CreateDirectory(Jre & "/bin")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "javaw.exe"), Jre & "/bin/javaw.exe", True)
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\JavaSoft", False)
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\JavaSoft\Java Runtime Environment\1.8").SetValue("JavaHome", Jre)
     End Sub
 
     Private Sub Tick(sender As Object, e As EventArgs)

@@ -50,6 +50,27 @@ Public Class LaunchTests
     End Sub
 
     <Fact>
+    Public Sub DownJavaInstallsJavaWhenNoneIsRegistered()
+        Kit.NewGame()
+        ' Under Mono PROCESSOR_ARCHITECTURE is unset, so the x86 Java 7 installer is asked for.
+        Directory.CreateDirectory(Kit.Www & "/javadl.sun.com/webapps/download")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "javaw.exe"), Kit.Www & "/javadl.sun.com/webapps/download/AutoDL?BundleId=97807", True)
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\JavaSoft")
+        Try
+            ' As BaseMain.Init at the start: CheckJava finds no Java and calls DownJava.
+            Java = CheckJava()
+            Assert.Equal({LangStr(1)}, Kit.Boxes)
+            Assert.EndsWith("/bin/javaw.exe", Java.DefaultJavaw)
+            Assert.NotEqual(Path.Combine(Path.GetTempPath, "mcbn-jre/bin/javaw.exe"), Java.DefaultJavaw)
+            Assert.True(File.Exists(Java.DefaultJavaw))
+            Assert.NotEmpty(File.ReadAllText(".minecraft/temp/1.log"))
+        Finally
+            Kit.RegisterJava()
+            Java = CheckJava()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FailingGameOpensDiagnosisWithItsOutput()
         Kit.NewGame()
         Kit.Put(".minecraft/versions/o/x.minecraft/bin/minecraft.jar")
