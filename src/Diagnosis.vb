@@ -69,6 +69,7 @@ Public Class Diagnosis
             Me.ListBox1.Visible = True
             ' The form is disabled because DoEvents below pumps messages while the socket work
             ' runs.
+            ' It is enabled again before each Close below: under Mono a disabled form ignores Close.
             Me.Enabled = False
             ListBox1.Items.Add(language.LangStr(17))
             Dim Tc As New TcpClient
@@ -80,6 +81,7 @@ Public Class Diagnosis
                 Application.DoEvents()
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Me.Enabled = True
                 Me.Close()
                 Return
             End Try
@@ -114,6 +116,7 @@ Public Class Diagnosis
                             buildStr.WriteByte(CByte(dataI))
                         End While
                         MsgBox(CO.GetString(buildStr.ToArray))
+                        Me.Enabled = True
                         Me.Close()
                         Exit Sub
                     Case &H7
@@ -135,9 +138,11 @@ Public Class Diagnosis
                                     Process.Start(linkUri.AbsoluteUri)
                                 End If
                             End If
+                            Me.Enabled = True
                             Me.Close()
                         Catch ex As Exception
                             MsgBox(ex.Message)
+                            Me.Enabled = True
                             Me.Close()
                         End Try
                         Exit Sub
@@ -149,9 +154,11 @@ Public Class Diagnosis
                             Tc.GetStream.Read(buildStr, 0, buildStr.Length)
                             Application.DoEvents()
                             MsgBox(CO.GetString(buildStr))
+                            Me.Enabled = True
                             Me.Close()
                         Catch ex As Exception
                             MsgBox(ex.Message)
+                            Me.Enabled = True
                             Me.Close()
                         End Try
                         Exit Sub

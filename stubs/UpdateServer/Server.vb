@@ -70,7 +70,8 @@ Public Class Server
 
     ' "MCD:<product>:<version>:<lang>:<log and json...>"
     Private Function Diagnose(ByVal Text As String) As Byte()
-        For Each Line In Text.Split(ChrW(10))
+        ' The log starts after the header's fourth colon.
+        For Each Line In Text.Split({":"c}, 5).Last().Split(ChrW(10))
             If Regex.IsMatch(Line, "[\w.$]+(Exception|Error)\b") Then
                 Dim Found = "Found: " & Line.Trim()
                 Do While Encoding.UTF8.GetByteCount(Found) > 255

@@ -26,6 +26,7 @@ Public Class UpdateTests
         Dim D As New Diagnosis("{""id"": ""x""}", "Exception in thread ""main"" java.lang.NoClassDefFoundError: a/B")
         Assert.Equal(2, Kit.Boxes.Count)
         Assert.Equal(LangStr(5), Kit.Boxes(0))
-        Assert.Contains("java.lang.NoClassDefFoundError: a/B", Kit.Boxes(1))
+        Assert.Equal("Found: Exception in thread ""main"" java.lang.NoClassDefFoundError: a/B", Kit.Boxes(1))
+        Assert.True(D.IsDisposed)
     End Sub
 End Class
