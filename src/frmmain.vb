@@ -161,7 +161,7 @@ Public Class Frmmain
             GoTo EndLaunch
         End Try
 
-        If MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.old Then
+        If MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.old AndAlso MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.err Then
             UnzipNatives(MC_Info(ComBoBox.SelectedIndex))
             If Downlibraries(ComBoBox.SelectedIndex, True, ComBoBox.SelectedItem, False, Nothing) = False Then
                 GoTo EndLaunch
@@ -180,7 +180,7 @@ Public Class Frmmain
 
 
 
-        If MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.old Then
+        If MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.old AndAlso MC_Info(ComBoBox.SelectedIndex).Info <> MC_info_.err Then
             If My.Computer.FileSystem.FileExists(".minecraft/assets/indexes/" +
                                                  MC_Info(ComBoBox.SelectedIndex).Assets + ".json") = False _
                 Then

@@ -50,6 +50,18 @@ Public Class LaunchTests
     End Sub
 
     <Fact>
+    Public Sub VersionMarkedErrShowsItsMessage()
+        Kit.NewGame()
+        Kit.Put(".minecraft/versions/x/x.json", "{}")
+        Kit.Main.Show()
+        Kit.Main.Scan_MC()
+        Kit.Main.TextBox1.Text = "Steve"
+        Kit.Main.Button1.PerformClick()
+        Assert.Equal({LangStr(32)}, Kit.Boxes)
+        Assert.Equal(LangStr(27), Kit.Main.Button1.Text)
+    End Sub
+
+    <Fact>
     Public Sub DownJavaInstallsJavaWhenNoneIsRegistered()
         Kit.NewGame()
         ' Under Mono PROCESSOR_ARCHITECTURE is unset, so the x86 Java 7 installer is asked for.
