@@ -75,7 +75,7 @@ Public Class Frmmain
 
                     Dim q As New Queue
                     q.Enqueue(UpdateInfo.UpdateInfo(0).FileUrl)
-                    q.Enqueue(".minecraft/temp/MCBN/MCLauncherBNLite.exe")
+                    q.Enqueue(".minecraft/temp/MCBN/Update/MCLauncherBNLite.exe")
                     Dim d As New FrmDownLoad(q, "libraries", Nothing)
 
                     d.Start()
@@ -86,7 +86,7 @@ Public Class Frmmain
                         With l.StartInfo
                             .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                             .Arguments = "update"
-                            .FileName = "./.minecraft/temp/MCBN/MCLauncherBNLite.exe"
+                            .FileName = "./.minecraft/temp/MCBN/Update/MCLauncherBNLite.exe"
 
                         End With
 

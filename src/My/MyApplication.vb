@@ -16,8 +16,10 @@ Partial Class MyApplication
         End If
         If Application.CommandLineArgs.Count > 0 Then
             If Application.CommandLineArgs.Item(0) = "update" Then
-                If My.Computer.FileSystem.FileExists(Process.GetCurrentProcess.MainModule.FileName.Replace("\.minecraft\temp\MCBN\Update", "")) Then
-                    My.Computer.FileSystem.CurrentDirectory = Process.GetCurrentProcess.MainModule.FileName.Replace("\.minecraft\temp\MCBN\Update\MCLauncherBNLite.exe", "")
+                ' This exe's own path: under Mono the main module is the mono binary.
+                Dim Exe As String = System.Windows.Forms.Application.ExecutablePath.Replace("\", "/")
+                If My.Computer.FileSystem.FileExists(Exe.Replace("/.minecraft/temp/MCBN/Update", "")) Then
+                    My.Computer.FileSystem.CurrentDirectory = Exe.Replace("/.minecraft/temp/MCBN/Update/MCLauncherBNLite.exe", "")
                 End If
                 If My.Computer.FileSystem.FileExists("./MCLauncherBNLite.exe") Then
                     Try
@@ -42,7 +44,7 @@ Partial Class MyApplication
                         End Try
                     End Try
                 End If
-                My.Computer.FileSystem.CopyFile(Process.GetCurrentProcess.MainModule.FileName, "./MCLauncherBNLite.exe")
+                My.Computer.FileSystem.CopyFile(Exe, "./MCLauncherBNLite.exe")
                 Dim p As New Process
                 With p.StartInfo
                     .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory

@@ -21,6 +21,29 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub UpdateModeReplacesTheLauncherAndStartsIt()
+        Kit.NewGame()
+        Dim Built As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MCLauncherBNLite.exe")
+        File.WriteAllText("MCLauncherBNLite.exe", "old")
+        Directory.CreateDirectory(".minecraft/temp/MCBN/Update")
+        File.Copy(Built, ".minecraft/temp/MCBN/Update/MCLauncherBNLite.exe")
+        ' Started from its own folder, so it must find the launcher's folder from its path.
+        Dim Update As Process = Process.Start(New ProcessStartInfo(Path.GetFullPath(".minecraft/temp/MCBN/Update/MCLauncherBNLite.exe"), "update") With {
+            .UseShellExecute = False, .WorkingDirectory = Path.GetFullPath(".minecraft/temp/MCBN/Update")})
+        Assert.True(Update.WaitForExit(20000))
+        ' The new launcher started with "updatesuc" waits on its message box.
+        Dim Started As New List(Of Process)
+        For Each P As Process In Process.GetProcesses()
+            Try
+                If File.ReadAllText("/proc/" & P.Id & "/cmdline").Contains("MCLauncherBNLite.exe" & ChrW(0) & "updatesuc") Then P.Kill() : Started.Add(P)
+            Catch ex As IOException ' the process has ended
+            End Try
+        Next
+        Assert.Equal(File.ReadAllBytes(Built), File.ReadAllBytes("MCLauncherBNLite.exe"))
+        Assert.Single(Started)
+    End Sub
+
+    <Fact>
     Public Sub DiagnosisShowsTheServersAnswer()
         Kit.NewGame()
         Dim D As New Diagnosis("{""id"": ""x""}", "Exception in thread ""main"" java.lang.NoClassDefFoundError: a/B")
