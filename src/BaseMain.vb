@@ -348,6 +348,7 @@ Module BaseMain
             MsgBox(language.LangStr(LanguageType.Msg检测到Java已安装))
             Java = CheckJava()
         Else
+            Java = New _JavaState(True)
             If MsgBox(language.LangStr(LanguageType.ERR无法在线安装Java), MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 Process.Start("http://www.java.com/zh_CN/download/manual.jsp")
             End If

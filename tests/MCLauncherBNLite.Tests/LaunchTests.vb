@@ -65,11 +65,21 @@ Public Class LaunchTests
     Public Sub DownJavaInstallsJavaWhenNoneIsRegistered()
         Kit.NewGame()
         ' Under Mono PROCESSOR_ARCHITECTURE is unset, so the x86 Java 7 installer is asked for.
+        Dim Installer As String = Kit.Www & "/javadl.sun.com/webapps/download/AutoDL?BundleId=97807"
         Directory.CreateDirectory(Kit.Www & "/javadl.sun.com/webapps/download")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "javaw.exe"), Kit.Www & "/javadl.sun.com/webapps/download/AutoDL?BundleId=97807", True)
+        File.Delete(Installer)
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\JavaSoft")
         Try
-            ' As BaseMain.Init at the start: CheckJava finds no Java and calls DownJava.
+            ' As BaseMain.Init at the start: CheckJava finds no Java and calls DownJava. With no installer
+            ' served the install fails and leaves no Java, so a launch calls DownJava again.
+            Kit.Answer = "No"
+            Java = CheckJava()
+            Assert.Equal({"The remote server returned an error: (404) Not Found.", LangStr(2)}, Kit.Boxes)
+            Assert.True(Java.None)
+            Assert.Equal("", Java.DefaultJavaw)
+
+            Kit.Boxes.Clear()
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "javaw.exe"), Installer)
             Java = CheckJava()
             Assert.Equal({LangStr(1)}, Kit.Boxes)
             Assert.EndsWith("/bin/javaw.exe", Java.DefaultJavaw)
