@@ -58,6 +58,7 @@ Module BaseAuto
             Down.BackgroundWorker1.ReportProgress(-2, ex.Message)
             Down.Suc = False
         End Try
+        Pc.Dispose()
     End Sub
     
 End Module

@@ -69,7 +69,7 @@ Module BaseJSON
                                 For k = 0 To UBound(json.k.Values(i).Arrays.Values(j).Objects.Strings) Step +1
                                     ' A library with at least one key defaults to serverreq =
                                     ' True.
-                                    rt.libraries(j).serverreq = True
+                                    If k = 0 Then rt.libraries(j).serverreq = True
                                     Select Case json.k.Values(i).Arrays.Values(j).Objects.Strings(k)
                                         Case "name" : rt.libraries(j).Name = json.k.Values(i).Arrays.Values(j).Objects.Values(k).Strings
                                         Case "url" : rt.libraries(j).Url = json.k.Values(i).Arrays.Values(j).Objects.Values(k).Strings

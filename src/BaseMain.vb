@@ -386,6 +386,7 @@ Module BaseMain
             ' a missing JavaHome.
             Dim Reg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(RegPath & "\" & Version)
             Dim Value As String = CStr(Reg.GetValue("JavaHome"))
+            Reg.Close()
             If Value Is Nothing Then
                 Return New _JavaInfo("", "")
             End If

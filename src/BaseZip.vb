@@ -9,21 +9,25 @@ Module BaseZip
                 My.Computer.FileSystem.DeleteDirectory(".minecraft/Native", FileIO.DeleteDirectoryOption.DeleteAllContents)
                 My.Computer.FileSystem.CreateDirectory(".minecraft/Native")
             Catch ex As Exception
-                Return True
+                Return False
             End Try
         End If
         For Each Native In Info.libraries
             If Not Native.Native.[Is] Then Continue For
+            ' The classifier of this OS's natives jar.
+            Dim Classifier As String = Native.Native.windows
             Select Case BaseMain.OSPlat
                 Case "windows"
                     If Native.Native.windows Is Nothing Then Continue For
                     If Native.Native.windows = "" Then Continue For
                     If Native.Native.windows = "no" Then Continue For
                 Case "linux"
+                    Classifier = Native.Native.linux
                     If Native.Native.linux Is Nothing Then Continue For
                     If Native.Native.linux = "" Then Continue For
                     If Native.Native.linux = "no" Then Continue For
                 Case "osx"
+                    Classifier = Native.Native.osx
                     If Native.Native.osx Is Nothing Then Continue For
                     If Native.Native.osx = "" Then Continue For
                     If Native.Native.osx = "no" Then Continue For
@@ -40,10 +44,10 @@ Module BaseZip
 
             End If
 ContinueCheck:
-            If Not My.Computer.FileSystem.FileExists(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar")) Then
+            If Not My.Computer.FileSystem.FileExists(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar")) Then
                 Dim DLQueue As New Queue()
-                DLQueue.Enqueue("https://libraries.minecraft.net/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"))
-                DLQueue.Enqueue(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"))
+                DLQueue.Enqueue("https://libraries.minecraft.net/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"))
+                DLQueue.Enqueue(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"))
                 Dim _Download As New FrmDownLoad(DLQueue, "libraries", Nothing)
                 _Download.Start()
                 If _Download.IsAbort Then
@@ -55,7 +59,7 @@ ContinueCheck:
             Dim UNZXIP As New ClsZip
             Dim e As String
             Try
-                UNZXIP.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Native.Native.windows.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip)
+                If Not UNZXIP.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip) Then UnzipNatives = False
             Catch ex As Exception
             End Try
             For Each e In Native.Native.exclude
@@ -76,7 +80,7 @@ ContinueCheck:
                 End If
             Next
         Next
-        Return True
+        Return UnzipNatives
     End Function
     Private Function IsInsideNative(ByVal relPath As String) As Boolean
         Dim baseFull As String = Path.GetFullPath(".minecraft/Native").TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar

@@ -223,66 +223,69 @@ Cmp:
                 If Me.AllTimeOut >= RetryTimeF Then RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(ex, False, language.LangStr(14))) Else Me.AllTimeOut += 1 : Continue While
                 Exit Sub
             End Try
-            FinalValue = HWRes.ContentLength
-            Dim e As New DownloadProgressChangedEventArgs With {.TotalBytesToReceive = FinalValue}
-            ' A zero Content-Length completes successfully with an empty string.
-            If FinalValue = 0 Then
-                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, ""))
-                Exit Sub
-            End If
-            HWRes.GetResponseStream.ReadTimeout = 5000
-            Dim GetHtml As Integer
-            ' -1 means no Content-Length. Bytes are read until end of stream, with a longer read
-            ' timeout.
-            If FinalValue = -1 Then
-                HWRes.GetResponseStream.ReadTimeout = 10000
-                Dim MS As New IO.MemoryStream
-                While True
-                    Try
-                        If Me.AbortDownloadStr Then
-                            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, False, ""))
+            ' Closing the response frees its connection for later requests.
+            Using HWRes
+                FinalValue = HWRes.ContentLength
+                Dim e As New DownloadProgressChangedEventArgs With {.TotalBytesToReceive = FinalValue}
+                ' A zero Content-Length completes successfully with an empty string.
+                If FinalValue = 0 Then
+                    RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, ""))
+                    Exit Sub
+                End If
+                HWRes.GetResponseStream.ReadTimeout = 5000
+                Dim GetHtml As Integer
+                ' -1 means no Content-Length. Bytes are read until end of stream, with a longer read
+                ' timeout.
+                If FinalValue = -1 Then
+                    HWRes.GetResponseStream.ReadTimeout = 10000
+                    Dim MS As New IO.MemoryStream
+                    While True
+                        Try
+                            If Me.AbortDownloadStr Then
+                                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, False, ""))
+                                Exit Sub
+                            End If
+                            GetHtml = HWRes.GetResponseStream.ReadByte()
+                        Catch ex As Exception
+                            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(ex, False, language.LangStr(14)))
+                            MS.Close()
+                            Exit Sub
+                        End Try
+                        If GetHtml = -1 Then Exit While
+                        MS.WriteByte(GetHtml)
+                    End While
+                    Bin = MS.ToArray
+                    MS.Dispose()
+                Else
+                    ' With a known length the buffer is sized exactly. A stream that ends early is
+                    ' reported as an error instead of returning a short string.
+                    ReDim Bin(FinalValue - 1)
+                    Do
+                        Try
+                            If Me.AbortDownloadStr Then
+                                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, False, ""))
+                                Exit Sub
+                            End If
+                            GetHtml = HWRes.GetResponseStream.ReadByte()
+                        Catch ex As Exception
+                            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(ex, False, language.LangStr(14)))
+                            Exit Sub
+                        End Try
+                        If GetHtml < 0 Then
+                            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(New Exception(language.LangStr(15)), False, language.LangStr(15)))
                             Exit Sub
                         End If
-                        GetHtml = HWRes.GetResponseStream.ReadByte()
-                    Catch ex As Exception
-                        RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(ex, False, language.LangStr(14)))
-                        MS.Close()
-                        Exit Sub
-                    End Try
-                    If GetHtml = -1 Then Exit While
-                    MS.WriteByte(GetHtml)
-                End While
-                Bin = MS.ToArray
-                MS.Dispose()
-            Else
-                ' With a known length the buffer is sized exactly. A stream that ends early is
-                ' reported as an error instead of returning a short string.
-                ReDim Bin(FinalValue - 1)
-                Do
-                    Try
-                        If Me.AbortDownloadStr Then
-                            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, False, ""))
-                            Exit Sub
-                        End If
-                        GetHtml = HWRes.GetResponseStream.ReadByte()
-                    Catch ex As Exception
-                        RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(ex, False, language.LangStr(14)))
-                        Exit Sub
-                    End Try
-                    If GetHtml < 0 Then
-                        RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(New Exception(language.LangStr(15)), False, language.LangStr(15)))
-                        Exit Sub
-                    End If
-                    Bin(Lenth) = GetHtml
-                    Lenth += 1
-                    e.BytesReceived = Lenth
-                    e.ProgressPercentage = Lenth * 100 \ FinalValue
-                    RaiseEvent DownloadAllProgressChanged(e)
-                Loop Until Lenth >= FinalValue
-            End If
-            ' Bytes are decoded with BaseMain.CO, not the response's charset.
-            RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, BaseMain.CO.GetString(Bin)))
-            Exit While
+                        Bin(Lenth) = GetHtml
+                        Lenth += 1
+                        e.BytesReceived = Lenth
+                        e.ProgressPercentage = Lenth * 100 \ FinalValue
+                        RaiseEvent DownloadAllProgressChanged(e)
+                    Loop Until Lenth >= FinalValue
+                End If
+                ' Bytes are decoded with BaseMain.CO, not the response's charset.
+                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, BaseMain.CO.GetString(Bin)))
+                Exit While
+            End Using
         End While
     End Sub
     Public Sub DownloadFile(ByVal Url As String, ByVal SavePath As String, ByVal Cookie As String)
@@ -332,8 +335,8 @@ Cmp:
         End While
     End Sub
     ''' <summary>
-    ''' Reads in 1024-byte blocks. After each 16 MB flush, Range moves forward and Lenth shrinks, so
-    ''' a retry resumes after bytes already written.
+    ''' Reads in 1024-byte blocks. After each 16 MB flush, Range moves forward and a known Lenth
+    ''' shrinks, so a retry resumes after bytes already written.
     ''' </summary>
     Private Sub DownLoadFileMain(ByVal Dr2 As DR)
         Dim Bin(1023) As Byte
@@ -365,7 +368,8 @@ Cmp:
                 If Ms.Length >= B16M Then
                     Dim RRR = Ms.Length
                     _WB(Dr2.SavePath, Ms.ToArray, Dr2.Range, RRR)
-                    Dr2.Lenth -= RRR
+                    ' An unknown-size part keeps its marker, so end of stream still ends it.
+                    If Dr2.Lenth <> &H7FFFFFFF Then Dr2.Lenth -= RRR
                     Dr2.Range += RRR
                     Dr2.LastLenth += RRR
                     Ms.Dispose()

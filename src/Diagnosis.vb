@@ -126,7 +126,7 @@ Public Class Diagnosis
                             ' A single length byte caps the text at 255 bytes, and a length of 0
                             ' gives an empty array.
                             Dim buildStr(dataI - &H1) As Byte
-                            Tc.GetStream.Read(buildStr, 0, buildStr.Length)
+                            buildStr = New BinaryReader(Tc.GetStream).ReadBytes(buildStr.Length)
                             Application.DoEvents()
                             Dim linkStr As String = CO.GetString(buildStr)
                             Dim linkUri As Uri = Nothing
@@ -151,7 +151,7 @@ Public Class Diagnosis
                             dataI = Tc.GetStream.ReadByte
                             Application.DoEvents()
                             Dim buildStr(dataI - &H1) As Byte
-                            Tc.GetStream.Read(buildStr, 0, buildStr.Length)
+                            buildStr = New BinaryReader(Tc.GetStream).ReadBytes(buildStr.Length)
                             Application.DoEvents()
                             MsgBox(CO.GetString(buildStr))
                             Me.Enabled = True
@@ -169,6 +169,11 @@ Public Class Diagnosis
                 ' Send failures fall through to the log view so the text can still be copied.
                 MsgBox(ex.Message)
             End Try
+            ' ShowDialog below takes an enabled form that is not shown. Under Mono it also disables
+            ' every form that still has a window, so this one gives up its window too.
+            Me.Enabled = True
+            Me.Hide()
+            Me.DestroyHandle()
 
         End If
 

@@ -179,12 +179,13 @@ Public Class FrmDownLoad
             Exit Sub
         End If
 
-        ' Clamping keeps Value within Maximum, which the progress bar would otherwise reject.
-        ProgressBar1.Maximum = DownMax
+        ' Clamping keeps Value within Maximum, which the progress bar would otherwise reject, and
+        ' both within the Integer range that it takes.
+        ProgressBar1.Maximum = Math.Min(DownMax, Integer.MaxValue)
         If DownPro > DownMax Then
             DownPro = DownMax
         End If
-        ProgressBar1.Value = DownPro
+        ProgressBar1.Value = Math.Min(DownPro, Integer.MaxValue)
         Label1.Text = language.LangStr(22) & "   " & DownPro \ 1024 & "KB / " & DownMax \ 1024 & "KB  " & Speed
         Dim Span As TimeSpan
         Span = Now - LastTime

@@ -15,7 +15,7 @@ Module RunOnece
         Dim Process As Process
         For Each Process In Processes
             If Process.Id <> Current.Id Then
-                If System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\") = Current.MainModule.FileName Then
+                If System.Reflection.Assembly.GetExecutingAssembly.Location.Replace("/", "\") = Process.MainModule.FileName Then
                     Return Process
                 End If
             End If

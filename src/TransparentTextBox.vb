@@ -30,12 +30,15 @@ Public Class TransparentTextBox
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 
         Dim MyStr As New StringFormat(StringFormatFlags.LineLimit)
+        Dim MyBrush As New SolidBrush(Me.ForeColor)
         ' A password box draws one mask character for each character of text.
         If PasswordChar = Nothing Then
-            e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(Me.ForeColor), New Rectangle(New Point(-1, 1), Me.Size), MyStr)
+            e.Graphics.DrawString(Me.Text, Me.Font, MyBrush, New Rectangle(New Point(-1, 1), Me.Size), MyStr)
         Else
-            e.Graphics.DrawString(New String(PasswordChar, Me.Text.Length), Me.Font, New SolidBrush(Me.ForeColor), New Rectangle(New Point(-1, 1), Me.Size), MyStr)
+            e.Graphics.DrawString(New String(PasswordChar, Me.Text.Length), Me.Font, MyBrush, New Rectangle(New Point(-1, 1), Me.Size), MyStr)
         End If
+        MyBrush.Dispose()
+        MyStr.Dispose()
         MyBase.OnPaint(e)
     End Sub
     Protected Overrides Sub OnKeyPress(ByVal e As KeyPressEventArgs)

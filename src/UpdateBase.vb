@@ -174,6 +174,10 @@ Module UpdateBase
                 tcp.Close()
             Catch ex As Exception
             End Try
+            ' The mirrors that did not answer, or all three when none did.
+            tcp1.Close()
+            tcp2.Close()
+            tcp3.Close()
         End Try
     End Sub
 End Module

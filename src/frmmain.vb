@@ -97,7 +97,11 @@ Public Class Frmmain
                     End If
                 Case FileType.htm
 
-                    Process.Start(UpdateInfo.UpdateInfo(0).FileUrl)
+                    ' Only a web page is opened, not another program or file.
+                    Dim Page As Uri = Nothing
+                    If Uri.TryCreate(UpdateInfo.UpdateInfo(0).FileUrl, UriKind.Absolute, Page) AndAlso (Page.Scheme = Uri.UriSchemeHttp OrElse Page.Scheme = Uri.UriSchemeHttps) Then
+                        Process.Start(Page.AbsoluteUri)
+                    End If
 
             End Select
 
@@ -375,7 +379,7 @@ EndLaunch:
 
 
     Private Function GetArgs(ByVal Str As String) As String
-        Dim st() = Str.Split(Chr(13))
+        Dim st() = Str.Split(Chr(13), Chr(10))
 
         Dim item As String
 
@@ -399,33 +403,41 @@ EndLaunch:
     Private Sub Label3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Label3.Click
 
         Dim Socket As New System.Net.Sockets.TcpClient
-        Socket.Connect(UpdateURL, 8)
         Dim b As Byte()
+        ' An unreachable server or a read that times out shows its error.
+        Try
+            Socket.Connect(UpdateURL, 8)
 
-        b = CO.GetBytes("US:MCBN:3.0:zh-CN")
-        Socket.GetStream.WriteTimeout = 5000
-        Socket.GetStream.WriteByte(b.Length)
-        Socket.GetStream.Write(b, 0, b.Length)
+            b = CO.GetBytes("US:MCBN:3.0:zh-CN")
+            Socket.GetStream.WriteTimeout = 5000
+            Socket.GetStream.WriteByte(b.Length)
+            Socket.GetStream.Write(b, 0, b.Length)
 
-        Socket.GetStream.ReadTimeout = 5000
-        Dim X As Long = 0
-        Dim Read_Int As Long
+            Socket.GetStream.ReadTimeout = 5000
+            Dim X As Long = 0
+            Dim Read_Int As Long
 
-        Do
+            Do
 
-            Read_Int = Socket.GetStream.ReadByte()
+                Read_Int = Socket.GetStream.ReadByte()
 
-            If X = 0 AndAlso Read_Int = 0 Then
-                Socket.Client.Disconnect(True)
-                Socket.Close()
-                Exit Sub
-            ElseIf Read_Int < 0 Then
-                Exit Do
-            End If
-            ReDim Preserve b(X)
-            b(X) = Read_Int
-            X += 1
-        Loop
+                If X = 0 AndAlso Read_Int = 0 Then
+                    Socket.Client.Disconnect(True)
+                    Socket.Close()
+                    Exit Sub
+                ElseIf Read_Int < 0 Then
+                    Exit Do
+                End If
+                ReDim Preserve b(X)
+                b(X) = Read_Int
+                X += 1
+            Loop
+        Catch ex0 As Exception
+            MsgBox(ex0.Message)
+            Socket.Close()
+            Exit Sub
+        End Try
+        Socket.Close()
 
         Dim jsonstr As String = CO.GetString(b).Replace(Chr(13), "")
 
@@ -497,7 +509,11 @@ EndLaunch:
                 End If
             Case FileType.htm
 
-                Process.Start(NewUrl)
+                ' Only a web page is opened, not another program or file.
+                Dim Page As Uri = Nothing
+                If Uri.TryCreate(NewUrl, UriKind.Absolute, Page) AndAlso (Page.Scheme = Uri.UriSchemeHttp OrElse Page.Scheme = Uri.UriSchemeHttps) Then
+                    Process.Start(Page.AbsoluteUri)
+                End If
 
         End Select
 
@@ -514,6 +530,7 @@ EndLaunch:
 
             Dim grph As Graphics = sender.CreateGraphics
             Dim wdth As Long = grph.MeasureString(s, sender.Font).Width
+            grph.Dispose()
             If wdth > iWidth Then iWidth = wdth
         Next
         sender.DropDownWidth = iWidth

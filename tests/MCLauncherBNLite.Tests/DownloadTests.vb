@@ -21,13 +21,23 @@ Public Class DownloadTests
     Public Sub FileWithoutContentLengthArrivesWhole()
         Kit.NewGame()
         Kit.Put(Kit.Www & "/nolength.txt", "sent without a length")
+        ' Over 16 MB, so part of it is written before the end of the stream.
+        Dim Big(17000000) As Byte
+        Call New Random(2).NextBytes(Big)
+        File.WriteAllBytes(Kit.Www & "/nolength.bin", Big)
         Dim Server As New HttpStub.Server(Kit.Www, Kit.HttpPort + 1, True)
         Server.Start()
-        Dim d As New FrmDownLoad(New Queue({"http://127.0.0.1:" & (Kit.HttpPort + 1) & "/nolength.txt", ".minecraft/nolength.txt"}))
+        Dim Url As String = "http://127.0.0.1:" & (Kit.HttpPort + 1)
+        Dim d As New FrmDownLoad(New Queue({Url & "/nolength.txt", ".minecraft/nolength.txt", Url & "/nolength.bin", ".minecraft/nolength.bin"}))
+        ' A download that never ends is cancelled after a while.
+        Dim Guard As New Timer With {.Interval = 30000, .Enabled = True}
+        AddHandler Guard.Tick, Sub() Kit.CancelDownloads = True
         d.Start()
+        Guard.Dispose()
         Server.Stop()
         Assert.True(d.Suc)
         Assert.Equal("sent without a length", File.ReadAllText(".minecraft/nolength.txt"))
+        Assert.Equal(Big, File.ReadAllBytes(".minecraft/nolength.bin"))
     End Sub
 
     <Fact>

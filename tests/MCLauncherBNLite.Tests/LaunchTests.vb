@@ -24,7 +24,7 @@ Public Class LaunchTests
         Kit.Put(".minecraft/assets/indexes/legacy.json", "{""objects"": {}}")
         ' The library without a url and the natives jar arrive over https through the stand-in.
         Kit.Put(Kit.Www & "/libraries.minecraft.net/a/lib/1.0/lib-1.0.jar", "lib")
-        ZipTests.MakeZip(Kit.Www & "/libraries.minecraft.net/n/nat/1.0/nat-1.0-natives-windows.jar", "lib.so")
+        ZipTests.MakeZip(Kit.Www & "/libraries.minecraft.net/n/nat/1.0/nat-1.0-natives-linux.jar", "lib.so")
         Kit.Put(".minecraft/versions/leg/leg.json", "{""id"": ""leg"", ""processArguments"": ""legacy"", ""mainClass"": ""net.minecraft.client.Minecraft"", ""inheritsFrom"": ""v16"", ""libraries"": [{""name"": ""a:lib:1.0""}]}")
         Kit.Main.Show()
         Kit.Main.Scan_MC()

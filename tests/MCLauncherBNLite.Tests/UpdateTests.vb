@@ -1,3 +1,4 @@
+Imports System.Reflection
 Public Class UpdateTests
     <Fact>
     Public Sub UpdateCheckReadsTheRecommendedUpdateAndDownloadsIt()
@@ -18,6 +19,19 @@ Public Class UpdateTests
         End With
         Assert.Equal("damaged", File.ReadAllText(".minecraft/temp/MCBN/Update.zip"))
         Assert.Equal({LangStr(34)}, Kit.Boxes)
+    End Sub
+
+    <Fact>
+    Public Sub ManualUpdateCheckShowsAnUnreachableServer()
+        Kit.NewGame()
+        Dim Saved As String = UpdateURL
+        UpdateURL = "127.0.0.2" ' nothing listens there
+        Try
+            GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Kit.Main.Label3, {EventArgs.Empty})
+        Finally
+            UpdateURL = Saved
+        End Try
+        Assert.NotEmpty(Kit.Boxes.Single)
     End Sub
 
     <Fact>
@@ -51,5 +65,29 @@ Public Class UpdateTests
         Assert.Equal(LangStr(5), Kit.Boxes(0))
         Assert.Equal("Found: Exception in thread ""main"" java.lang.NoClassDefFoundError: a/B", Kit.Boxes(1))
         Assert.True(D.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub DiagnosisShowsTheLogWhenTheServerAnswersNothing()
+        Kit.NewGame()
+        Dim Saved As String = UpdateURL
+        UpdateURL = "127.0.0.2"
+        Dim Server As New Net.Sockets.TcpListener(Net.IPAddress.Parse(UpdateURL), 8)
+        Server.Start()
+        ' Reads the request up to its closing zero byte, then closes without an answer.
+        Threading.Tasks.Task.Run(Sub()
+                                     Using C As Net.Sockets.TcpClient = Server.AcceptTcpClient(), S As Stream = C.GetStream()
+                                         S.ReadByte()
+                                         Do While S.ReadByte() > 0
+                                         Loop
+                                     End Using
+                                 End Sub)
+        Try
+            Dim D As New Diagnosis("{}", "java.lang.Error: x")
+        Finally
+            UpdateURL = Saved
+            Server.Stop()
+        End Try
+        Assert.Equal({LangStr(5), LangStr(6) & vbCrLf & "Debug Code:-1", "java.lang.Error: x"}, Kit.Boxes)
     End Sub
 End Class

@@ -13,14 +13,16 @@ Public Class ZipTests
         End Using
     End Sub
 
-    Friend Const NativeLib As String = "{""name"": ""n:nat:1.0"", ""natives"": {""linux"": ""natives-linux"", ""windows"": ""natives-windows""}, ""extract"": {""exclude"": [""META-INF/"", ""skip.txt""]}}"
+    Friend Const NativeLib As String = "{""name"": ""n:nat:1.0"", ""natives"": {""linux"": ""natives-linux""}, ""extract"": {""exclude"": [""META-INF/"", ""skip.txt""]}}"
 
     <Fact>
     Public Sub NativesAreUnpackedLessTheExcludedEntries()
         Kit.NewGame()
-        MakeZip(".minecraft/libraries/n/nat/1.0/nat-1.0-natives-windows.jar", "lib.so", "META-INF/MANIFEST.MF", "skip.txt", "sub/keep.txt")
+        ' This OS's natives jar (OSPlat is linux here); the one allowed on osx alone is passed over.
+        MakeZip(".minecraft/libraries/n/nat/1.0/nat-1.0-natives-linux.jar", "lib.so", "META-INF/MANIFEST.MF", "skip.txt", "sub/keep.txt")
         Kit.Put(".minecraft/Native/old.so")
-        Assert.True(UnzipNatives(json_analyse("{""id"": ""n"", ""libraries"": [" & NativeLib & "]}")))
+        Dim OsxLib As String = "{""name"": ""n:mac:1.0"", ""natives"": {""linux"": ""natives-linux"", ""osx"": ""natives-osx""}, ""rules"": [{""action"": ""allow"", ""os"": {""name"": ""osx""}}]}"
+        Assert.True(UnzipNatives(json_analyse("{""id"": ""n"", ""libraries"": [" & NativeLib & ", " & OsxLib & "]}")))
         Assert.Equal({"lib.so", "sub/keep.txt"}, Directory.GetFiles(".minecraft/Native", "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(".minecraft/Native/".Length)).OrderBy(Function(f) f))
         Assert.Empty(Directory.GetDirectories(".minecraft/Native", "META-INF"))
     End Sub
