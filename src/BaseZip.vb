@@ -12,6 +12,8 @@ Module BaseZip
                 Return False
             End Try
         End If
+        ' A version without libraries has no natives either.
+        If Info.libraries Is Nothing Then Return True
         For Each Native In Info.libraries
             If Not Native.Native.[Is] Then Continue For
             ' The classifier of this OS's natives jar.
@@ -62,7 +64,7 @@ ContinueCheck:
                 If Not UNZXIP.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip) Then UnzipNatives = False
             Catch ex As Exception
             End Try
-            For Each e In Native.Native.exclude
+            For Each e In If(Native.Native.exclude, New String() {})
                 If Right(e, 1) = "/" Then
                     Try
                         If IsInsideNative(e) AndAlso My.Computer.FileSystem.DirectoryExists(".minecraft/Native/" & e) Then

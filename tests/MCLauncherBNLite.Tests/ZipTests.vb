@@ -20,10 +20,14 @@ Public Class ZipTests
         Kit.NewGame()
         ' This OS's natives jar (OSPlat is linux here); the one allowed on osx alone is passed over.
         MakeZip(".minecraft/libraries/n/nat/1.0/nat-1.0-natives-linux.jar", "lib.so", "META-INF/MANIFEST.MF", "skip.txt", "sub/keep.txt")
+        MakeZip(".minecraft/libraries/n/plain/1.0/plain-1.0-natives-linux.jar", "plain.so")
         Kit.Put(".minecraft/Native/old.so")
         Dim OsxLib As String = "{""name"": ""n:mac:1.0"", ""natives"": {""linux"": ""natives-linux"", ""osx"": ""natives-osx""}, ""rules"": [{""action"": ""allow"", ""os"": {""name"": ""osx""}}]}"
-        Assert.True(UnzipNatives(json_analyse("{""id"": ""n"", ""libraries"": [" & NativeLib & ", " & OsxLib & "]}")))
-        Assert.Equal({"lib.so", "sub/keep.txt"}, Directory.GetFiles(".minecraft/Native", "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(".minecraft/Native/".Length)).OrderBy(Function(f) f))
+        Dim PlainLib As String = "{""name"": ""n:plain:1.0"", ""natives"": {""linux"": ""natives-linux""}}" ' nothing excluded
+        Assert.True(UnzipNatives(json_analyse("{""id"": ""n"", ""libraries"": [" & NativeLib & ", " & OsxLib & ", " & PlainLib & "]}")))
+        Assert.Equal({"lib.so", "plain.so", "sub/keep.txt"}, Directory.GetFiles(".minecraft/Native", "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(".minecraft/Native/".Length)).OrderBy(Function(f) f))
         Assert.Empty(Directory.GetDirectories(".minecraft/Native", "META-INF"))
+        ' A version without libraries needs no natives.
+        Assert.True(UnzipNatives(json_analyse("{""id"": ""e""}")))
     End Sub
 End Class
