@@ -174,7 +174,7 @@ Module UpdateBase
                 tcp.Close()
             Catch ex As Exception
             End Try
-            ' The mirrors that did not answer, or all three when none did.
+            ' Every mirror's socket, those still connecting too.
             tcp1.Close()
             tcp2.Close()
             tcp3.Close()
