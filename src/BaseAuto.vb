@@ -27,7 +27,7 @@ Module BaseAuto
     End Function
 
     Friend Sub setupjava(ByVal Down As FrmDownLoad)
-        Down.BackgroundWorker1.ReportProgress("-1", LangStr(38).Replace("%1", "jre7update71"))
+        Down.BackgroundWorker1.ReportProgress(-1, LangStr(38).Replace("%1", "jre7update71"))
         Dim Pc As New Process
         Dim file As FileStream = Nothing
         If My.Computer.FileSystem.FileExists(".minecraft/temp/1.log") Then My.Computer.FileSystem.DeleteFile(".minecraft/temp/1.log")

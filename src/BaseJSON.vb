@@ -9,7 +9,6 @@ Module BaseJSON
     ''' their defaults.
     ''' </summary>
     Friend Function json_analyse(Str As String, Optional ByVal JsonPath As String = "") As BaseMain._MC_info
-        Dim goon = True
         Dim json As New JSON With {.JSONStr = Str}
         Dim rt As New BaseMain._MC_info
         ' An empty top-level object returns err before any defaults are set.
@@ -125,7 +124,7 @@ Module BaseJSON
             Dim ProcessResult As Boolean = resources.ProcessResFile(rt.Assets, My.Computer.FileSystem.ReadAllText(".minecraft/assets/indexes/" + rt.Assets + ".json"), True)
             If ProcessResult = False Then
                 rt.Virtual = BaseMain.Virtual.False
-            ElseIf ProcessResult = goon Then
+            ElseIf ProcessResult = True Then
                 rt.Virtual = BaseMain.Virtual.True
             End If
         End If
@@ -141,7 +140,7 @@ Module BaseJSON
         Dim rt As New BaseMain.mc_rule
         rt.action = True
         ' True only when the array is empty, giving an allow with no OS set.
-        If Not RuleArr.Values.Length <> 0 Then
+        If RuleArr.Values.Length = 0 Then
             Return rt
         End If
         Dim j As Integer

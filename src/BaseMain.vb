@@ -115,9 +115,7 @@ Module BaseMain
         Public Function Clone() As Libs
             ' MemberwiseClone is shallow: arrays such as Native.exclude are shared with the
             ' original.
-            Dim O As Object = MemberwiseClone()
-            If O Is Nothing Then Return Nothing
-            Return DirectCast(O, Libs)
+            Return DirectCast(MemberwiseClone(), Libs)
         End Function
     End Structure
     Friend Enum DownLoadProcessState
@@ -422,7 +420,7 @@ Module BaseMain
     Friend Sub Save_Setting()
         ' A name of "Nothing" is not empty, so it is still saved.
         If SaveInfo.UserName = "" Then Exit Sub
-        SaveSetting("raldalia", "MCLauncherBN", "UserName", SaveInfo.UserName.ToString)
+        SaveSetting("raldalia", "MCLauncherBN", "UserName", SaveInfo.UserName)
         SaveSetting("raldalia", "MCLauncherBN", "GUID", SaveInfo.GUID)
     End Sub
 

@@ -36,7 +36,6 @@ Public Class FrmDownLoad
 
         ' 此调用是设计器所必需的。
         InitializeComponent()
-        Dim resources As ComponentResourceManager = New ComponentResourceManager(GetType(Frmmain))
         Icon = My.Forms.Frmmain.Icon
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         L = List
@@ -48,7 +47,6 @@ Public Class FrmDownLoad
         Suc = True
         DownSuc = True
         Me.Text = language.LangStr(21).Replace("%1", Title)
-        Assets = Assets
         Me.DownAfter = DownAfter
         Init_lang()
     End Sub
@@ -146,7 +144,7 @@ Public Class FrmDownLoad
                 ' A fresh instance is made per file, and WithEvents reattaches the handlers to it.
                 Down = New ClsDownload
                 Down.DownloadFile(Url, LocalPath, 2, 2, "")
-                FileName = Microsoft.VisualBasic.Left(LocalPath, Microsoft.VisualBasic.Len(LocalPath))
+                FileName = LocalPath
 
             End If
             BackgroundWorker1.ReportProgress(i)

@@ -112,7 +112,7 @@ Module UpdateBase
                 Thread.Sleep(10)
             End While
             tcp.Client.SendTimeout = 5000
-            bytx = BaseMain.CO.GetBytes("US:MCBNLite:" & Application.ProductVersion.ToString & ":" & language.lang)
+            bytx = BaseMain.CO.GetBytes("US:MCBNLite:" & Application.ProductVersion & ":" & language.lang)
             tcp.GetStream.WriteTimeout = 5000
             tcp.GetStream.WriteByte(bytx.Length)
             tcp.GetStream.Write(bytx, 0, bytx.Length)

@@ -11,7 +11,7 @@ Public Class Frmmain
 
     Private Sub Frmmain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        LabVer.Text = "MCLauncherBN Lite " & Application.ProductVersion.ToString
+        LabVer.Text = "MCLauncherBN Lite " & Application.ProductVersion
         TextBox1.Text = SaveInfo.UserName
         TextBox1.SelectAll()
 
@@ -133,9 +133,6 @@ Public Class Frmmain
                 _size = 1280
             End If
         End If
-
-        Dim IsMinecraft1617 As Boolean = True
-
 
         Memory.ClearMemory()
 
