@@ -5,23 +5,23 @@ Module BaseAuto
     Const X64Java8Url As String = "https://javadl.sun.com/webapps/download/AutoDL?BundleId=98428"
     Const X86Java8Url As String = "https://javadl.sun.com/webapps/download/AutoDL?BundleId=98426"
     Friend Function InstallJava(Optional ByVal OldVersion As Boolean = False) As Boolean
-        Dim Str As New Queue
+        Dim q As New Queue
         Select Case X
             Case PROCESSORState.X64
                 If OldVersion Then
-                    Str.Enqueue(X64Java7Url)
+                    q.Enqueue(X64Java7Url)
                 Else
-                    Str.Enqueue(X64Java8Url)
+                    q.Enqueue(X64Java8Url)
                 End If
             Case Else
                 If OldVersion Then
-                    Str.Enqueue(X86Java7Url)
+                    q.Enqueue(X86Java7Url)
                 Else
-                    Str.Enqueue(X86Java8Url)
+                    q.Enqueue(X86Java8Url)
                 End If
         End Select
-        Str.Enqueue(".minecraft/temp/javasetup.exe")
-        Dim Down As New FrmDownLoad(Str, "java", AddressOf setupjava)
+        q.Enqueue(".minecraft/temp/javasetup.exe")
+        Dim Down As New FrmDownLoad(q, "java", AddressOf setupjava)
         Down.Start()
         Return Down.Suc
     End Function
@@ -47,7 +47,7 @@ Module BaseAuto
                 If file.Length > file.Position Then
                     ReDim Strs(file.Length - file.Position - 1)
                     file.Read(Strs, 0, Strs.Length)
-                    Down.BackgroundWorker1.ReportProgress(-1, COO.GetString(Strs))
+                    Down.BackgroundWorker1.ReportProgress(-1, Unicode.GetString(Strs))
                 End If
             End While
             file.Close()

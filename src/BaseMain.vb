@@ -215,8 +215,8 @@ Module BaseMain
     Friend UpdateURL As String = "main.raldalia.example"
 
     Friend MsgQ As New Queue
-    Friend CO As New System.Text.UTF8Encoding
-    Friend COO As New System.Text.UnicodeEncoding
+    Friend UTF8 As New System.Text.UTF8Encoding
+    Friend Unicode As New System.Text.UnicodeEncoding
 
 
     Friend Function IIfPath(ByVal Path As String) As String
@@ -354,27 +354,27 @@ Module BaseMain
     End Sub
     Friend Function CheckReg(ByVal RegPath As Microsoft.Win32.RegistryKey) As _JavaInfo()
         Dim Info() As _JavaInfo = New _JavaInfo(0) {}
-        Dim Int2 As Long = -1
+        Dim Last As Long = -1
         For Each Ver As String In RegPath.GetSubKeyNames
-            Int2 += 1
-            ' Grows the array in steps of ten: at Int2 = 0 it becomes 11 slots, at Int2 = 10 it
+            Last += 1
+            ' Grows the array in steps of ten: at Last = 0 it becomes 11 slots, at Last = 10 it
             ' becomes 21. A reused index hitting the same multiple again only repeats the same
             ' size.
-            If Int2 Mod 10 = 0 Then
-                ReDim Preserve Info(Int2 + 10)
+            If Last Mod 10 = 0 Then
+                ReDim Preserve Info(Last + 10)
             End If
             ' OpenSubKey on LocalMachine takes a path relative to the hive, so the hive prefix is
             ' stripped from Name.
-            Info(Int2) = GetJavaInfo(RegPath.Name.Replace("HKEY_LOCAL_MACHINE\", ""), Ver)
+            Info(Last) = GetJavaInfo(RegPath.Name.Replace("HKEY_LOCAL_MACHINE\", ""), Ver)
             ' An empty path marks a key without a usable JavaHome, so its slot is reused by the
             ' next version. "BadFile" entries are kept here and skipped later by _JavaState.
-            If Info(Int2).Path = "" Then
-                Int2 -= 1
+            If Info(Last).Path = "" Then
+                Last -= 1
             End If
         Next
-        ' Trims to the used count. With no usable subkey Int2 stays -1, which leaves an empty
+        ' Trims to the used count. With no usable subkey Last stays -1, which leaves an empty
         ' array whose UBound is -1.
-        ReDim Preserve Info(Int2)
+        ReDim Preserve Info(Last)
         Return Info
     End Function
 

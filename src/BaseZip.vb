@@ -58,10 +58,10 @@ ContinueCheck:
                 End If
                 _Download.Close()
             End If
-            Dim UNZXIP As New ClsZip
+            Dim Zip As New ClsZip
             Dim e As String
             Try
-                If Not UNZXIP.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip) Then UnzipNatives = False
+                If Not Zip.Unzip(".minecraft/libraries/" & BaseJSON.GetPath(Native.Name).Replace(".jar", "-" & Classifier.Replace("${arch}", ArchX) & ".jar"), ".minecraft/Native", ClsZip.Mode.Unzip) Then UnzipNatives = False
             Catch ex As Exception
             End Try
             For Each e In If(Native.Native.exclude, New String() {})

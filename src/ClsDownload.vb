@@ -18,7 +18,7 @@ Partial Public Class ClsDownload
         Dim FileLenth As Long
         Dim LastLenth As Long
         Dim MaxRetryTime As Byte
-        Dim HH As HttpWebResponse
+        Dim Response As HttpWebResponse
         Public Sub New(ByVal Url As String, ByVal Index As Byte, ByRef SavePath As String, ByVal Range As Integer, ByVal Lenth As Integer, ByVal FileLenth As Long, ByVal MaxRetryTime As Byte)
             Me.Url = Url
             Me.Index = Index
@@ -157,7 +157,7 @@ Cmp:
     ''' FileShare.ReadWrite lets parallel parts open the same file. The lock serialises flag
     ''' registration.
     ''' </summary>
-    Private Sub _WB(ByVal SavePath As String, ByVal Buf() As Byte, ByVal Range As Integer, ByVal Length As Long)
+    Private Sub WriteBlock(ByVal SavePath As String, ByVal Buf() As Byte, ByVal Range As Integer, ByVal Length As Long)
         If AbortDownLoadF Then Exit Sub
         SyncLock Me.FIOLock
             Me.FIAC += 1
@@ -282,8 +282,8 @@ Cmp:
                         RaiseEvent DownloadAllProgressChanged(e)
                     Loop Until Lenth >= FinalValue
                 End If
-                ' Bytes are decoded with BaseMain.CO, not the response's charset.
-                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, BaseMain.CO.GetString(Bin)))
+                ' Bytes are decoded with BaseMain.UTF8, not the response's charset.
+                RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, BaseMain.UTF8.GetString(Bin)))
                 Exit While
             End Using
         End While
@@ -306,14 +306,14 @@ Cmp:
                     .AddRange(DR.Range, DR.Range + DR.Lenth - 1)
                     If Cookie <> "" Then .Headers.Add(HttpRequestHeader.Cookie, Cookie)
                 End With
-                DR.HH = CType(FileHwReq.GetResponse(), HttpWebResponse)
-                If DR.HH.GetResponseStream.ReadTimeout <> 5000 Then DR.HH.GetResponseStream.ReadTimeout = 5000
-                If DR.HH.GetResponseStream.WriteTimeout <> 5000 Then DR.HH.GetResponseStream.WriteTimeout = 5000
+                DR.Response = CType(FileHwReq.GetResponse(), HttpWebResponse)
+                If DR.Response.GetResponseStream.ReadTimeout <> 5000 Then DR.Response.GetResponseStream.ReadTimeout = 5000
+                If DR.Response.GetResponseStream.WriteTimeout <> 5000 Then DR.Response.GetResponseStream.WriteTimeout = 5000
                 If AbortDownLoadF Then Exit Sub
                 ' If the server sent the whole file instead of the range, or the size is unknown,
                 ' the part restarts as the whole file from offset 0. More than three such restarts
                 ' in a row give up. DownLoadFileMain resets the count.
-                If DR.HH.ContentLength = Me.FileLenth Or DR.Lenth = &H7FFFFFFF Then
+                If DR.Response.ContentLength = Me.FileLenth Or DR.Lenth = &H7FFFFFFF Then
                     Me.Retrytimeout += 1
                     If Me.Retrytimeout > 3 Then
                         RaiseEvent DownloadCompleted(0, New System.ComponentModel.AsyncCompletedEventArgs(New Exception(language.LangStr(14)), True, False))
@@ -348,7 +348,7 @@ Cmp:
         Try
             While True
                 If AbortDownLoadF Then Ms.Close() : Exit Sub
-                ReadL = Dr2.HH.GetResponseStream.Read(Bin, 0, 1024)
+                ReadL = Dr2.Response.GetResponseStream.Read(Bin, 0, 1024)
                 Ms.Write(Bin, 0, ReadL)
                 CSize += ReadL
                 ' Caps the count so a server sending extra bytes cannot push progress past the
@@ -366,25 +366,25 @@ Cmp:
                     End If
                 End If
                 If Ms.Length >= B16M Then
-                    Dim RRR = Ms.Length
-                    _WB(Dr2.SavePath, Ms.ToArray, Dr2.Range, RRR)
+                    Dim Flushed = Ms.Length
+                    WriteBlock(Dr2.SavePath, Ms.ToArray, Dr2.Range, Flushed)
                     ' An unknown-size part keeps its marker, so end of stream still ends it.
-                    If Dr2.Lenth <> &H7FFFFFFF Then Dr2.Lenth -= RRR
-                    Dr2.Range += RRR
-                    Dr2.LastLenth += RRR
+                    If Dr2.Lenth <> &H7FFFFFFF Then Dr2.Lenth -= Flushed
+                    Dr2.Range += Flushed
+                    Dr2.LastLenth += Flushed
                     Ms.Dispose()
                     Ms = New IO.MemoryStream
                     CSize = 0
                 End If
             End While
-            Dr2.HH.Close()
+            Dr2.Response.Close()
             Bin = Ms.ToArray
             Ms.Close()
-            _WB(Dr2.SavePath, Bin, Dr2.Range, Math.Min(Bin.Length, Dr2.Lenth))
+            WriteBlock(Dr2.SavePath, Bin, Dr2.Range, Math.Min(Bin.Length, Dr2.Lenth))
             RaiseEvent DownloadCompleted(Dr2.Index, New System.ComponentModel.AsyncCompletedEventArgs(Nothing, False, True))
         Catch ex As Exception
             Try
-                Dr2.HH.Close()
+                Dr2.Response.Close()
             Catch
             End Try
             ' An unknown-size part cannot resume, so it restarts through DownloadRange, which
@@ -401,12 +401,12 @@ Cmp:
                 ' If the buffer already holds all remaining bytes, the part is finished despite
                 ' the error.
                 If Bin.Length >= Dr2.Lenth Then
-                    _WB(Dr2.SavePath, Bin, Dr2.Range, Dr2.Lenth)
+                    WriteBlock(Dr2.SavePath, Bin, Dr2.Range, Dr2.Lenth)
                     RaiseEvent DownloadCompleted(Dr2.Index, New System.ComponentModel.AsyncCompletedEventArgs(Nothing, False, True))
                     Exit Sub
                 End If
                 ' Otherwise the partial buffer is saved and only the rest is requested again.
-                _WB(Dr2.SavePath, Bin, Dr2.Range, Bin.Length)
+                WriteBlock(Dr2.SavePath, Bin, Dr2.Range, Bin.Length)
                 Dr2.Lenth -= Bin.Length
                 Dr2.Range += Bin.Length
                 Dr2.LastLenth += Bin.Length

@@ -93,7 +93,7 @@ Public Class Diagnosis
 
                 ' The payload is colon-separated, and ErrInfo is split from JSONStr by two line
                 ' feeds.
-                Dim SendB() As Byte = CO.GetBytes("MCD:MCBN:" + My.Application.Info.Version.ToString + ":" + language.lang + ":" + ErrInfo + vbLf + vbLf + JSONStr)
+                Dim SendB() As Byte = UTF8.GetBytes("MCD:MCBN:" + My.Application.Info.Version.ToString + ":" + language.lang + ":" + ErrInfo + vbLf + vbLf + JSONStr)
                 Tc.GetStream.Write(SendB, 0, SendB.Length)
                 Application.DoEvents()
                 Tc.GetStream.WriteByte(0)
@@ -115,7 +115,7 @@ Public Class Diagnosis
                             End If
                             buildStr.WriteByte(CByte(dataI))
                         End While
-                        MsgBox(CO.GetString(buildStr.ToArray))
+                        MsgBox(UTF8.GetString(buildStr.ToArray))
                         Me.Enabled = True
                         Me.Close()
                         Exit Sub
@@ -128,7 +128,7 @@ Public Class Diagnosis
                             Dim buildStr(dataI - &H1) As Byte
                             buildStr = New BinaryReader(Tc.GetStream).ReadBytes(buildStr.Length)
                             Application.DoEvents()
-                            Dim linkStr As String = CO.GetString(buildStr)
+                            Dim linkStr As String = UTF8.GetString(buildStr)
                             Dim linkUri As Uri = Nothing
                             If MsgBox(linkStr, vbYesNo Or vbInformation) = MsgBoxResult.Yes Then
                                 ' Only absolute http or https links are opened; anything else is
@@ -153,7 +153,7 @@ Public Class Diagnosis
                             Dim buildStr(dataI - &H1) As Byte
                             buildStr = New BinaryReader(Tc.GetStream).ReadBytes(buildStr.Length)
                             Application.DoEvents()
-                            MsgBox(CO.GetString(buildStr))
+                            MsgBox(UTF8.GetString(buildStr))
                             Me.Enabled = True
                             Me.Close()
                         Catch ex As Exception

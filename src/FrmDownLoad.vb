@@ -19,8 +19,8 @@ Public Class FrmDownLoad
     Private DownStr As String
     Private Assets As String
     Private WithEvents Down As New ClsDownload
-    Private P1 As String
-    Private P2 As String
+    Private FirstPath As String
+    Private CopyPaths As String
     Public FileName As String
     Public Delegate Sub _DownAfter(ByVal Down As FrmDownLoad)
     Private LastTime As Date
@@ -67,10 +67,10 @@ Public Class FrmDownLoad
             MsgBox(e.Error.Message)
             Abort()
         Else
-            If P2 <> "" Then
+            If CopyPaths <> "" Then
                 ' Each extra target gets an overwriting copy of the finished file.
-                For Each Str As String In P2.Split(";")
-                    My.Computer.FileSystem.CopyFile(P1, Str, True)
+                For Each Str As String In CopyPaths.Split(";")
+                    My.Computer.FileSystem.CopyFile(FirstPath, Str, True)
                 Next
             End If
             DownSuc = True
@@ -126,13 +126,13 @@ Public Class FrmDownLoad
                 Url = L.Dequeue
                 LocalPath = L.Dequeue
                 If LocalPath.Split(";").Length = 1 Then
-                    P2 = ""
+                    CopyPaths = ""
                 Else
-                    ' For "a.jar;b.jar;c.jar" the file downloads to a.jar, and P2 becomes
+                    ' For "a.jar;b.jar;c.jar" the file downloads to a.jar, and CopyPaths becomes
                     ' "b.jar;c.jar" for copying afterwards.
-                    P1 = LocalPath.Split(";")(0)
-                    P2 = LocalPath.Replace(P1 + ";", "")
-                    LocalPath = P1
+                    FirstPath = LocalPath.Split(";")(0)
+                    CopyPaths = LocalPath.Replace(FirstPath + ";", "")
+                    LocalPath = FirstPath
                 End If
                 ' Progress -1 adds a line to the list and -2 shows a message. Any other value is
                 ' the count of files started.

@@ -3,7 +3,7 @@
 ''' Java command line's start and the game process, whose failure opens Diagnosis.
 ''' </summary>
 Module Launcher
-    Friend Sub l(ByVal Index As Integer, ByVal Size As Long, ByVal User As String, ByVal Name As String, ByVal Session As String, ByVal AccessToken As String, ByVal UserType As String)
+    Friend Sub Launcher(ByVal Index As Integer, ByVal Size As Long, ByVal User As String, ByVal Name As String, ByVal Session As String, ByVal AccessToken As String, ByVal UserType As String)
         Dim Info As _MC_info = MC_Info(Index)
         Dim GameDir As String = IO.Path.GetFullPath(".minecraft")
         Dim Args As String = Info.minecraftArguments.Replace("${auth_player_name}", Q(User)) _

@@ -112,7 +112,7 @@ Module UpdateBase
                 Thread.Sleep(10)
             End While
             tcp.Client.SendTimeout = 5000
-            bytx = BaseMain.CO.GetBytes("US:MCBNLite:" & Application.ProductVersion & ":" & language.lang)
+            bytx = BaseMain.UTF8.GetBytes("US:MCBNLite:" & Application.ProductVersion & ":" & language.lang)
             tcp.GetStream.WriteTimeout = 5000
             tcp.GetStream.WriteByte(bytx.Length)
             tcp.GetStream.Write(bytx, 0, bytx.Length)
@@ -138,7 +138,7 @@ Module UpdateBase
                 Loop
             Catch ex As Exception
             End Try
-            tmpstr2 = BaseMain.CO.GetString(bytx).Replace(vbCr, "")
+            tmpstr2 = BaseMain.UTF8.GetString(bytx).Replace(vbCr, "")
             tmpstr = tmpstr2.Split(vbLf)
             tmpint = 0
             For j = 0 To tmpstr.Length - 1

@@ -48,12 +48,12 @@ Public Class Frmmain
 
 
                     If d.Suc Then
-                        Dim eX As New ClsZip
-                        If eX.Unzip(".minecraft/temp/MCBN/Update.zip",
+                        Dim cZip As New ClsZip
+                        If cZip.Unzip(".minecraft/temp/MCBN/Update.zip",
                                     ".minecraft/temp/MCBN/Update/", ClsZip.Mode.Unzip) Then
 
-                            Dim l As New Process
-                            With l.StartInfo
+                            Dim Updater As New Process
+                            With Updater.StartInfo
                                 .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                                 .Arguments = "update"
                                 .FileName = "./.minecraft/temp/MCBN/Update/MCLauncherBNLite.exe"
@@ -61,7 +61,7 @@ Public Class Frmmain
                             End With
 
 
-                            l.Start()
+                            Updater.Start()
                             Process.GetCurrentProcess.Kill()
 
                         Else
@@ -82,8 +82,8 @@ Public Class Frmmain
 
                     If d.Suc Then
 
-                        Dim l As New Process
-                        With l.StartInfo
+                        Dim Updater As New Process
+                        With Updater.StartInfo
                             .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                             .Arguments = "update"
                             .FileName = "./.minecraft/temp/MCBN/Update/MCLauncherBNLite.exe"
@@ -91,7 +91,7 @@ Public Class Frmmain
                         End With
 
 
-                        l.Start()
+                        Updater.Start()
                         Process.GetCurrentProcess.Kill()
 
                     End If
@@ -254,7 +254,7 @@ Public Class Frmmain
 
                 Case MC_info_.V16
 
-                    Launcher.l(ComBoBox.SelectedIndex, _size, TextBox1.Text, ComBoBox.SelectedItem, "no", "", "")
+                    Launcher.Launcher(ComBoBox.SelectedIndex, _size, TextBox1.Text, ComBoBox.SelectedItem, "no", "", "")
 
 
             End Select
@@ -405,38 +405,38 @@ EndLaunch:
         Try
             Socket.Connect(UpdateURL, 8)
 
-            b = CO.GetBytes("US:MCBN:3.0:zh-CN")
+            b = UTF8.GetBytes("US:MCBN:3.0:zh-CN")
             Socket.GetStream.WriteTimeout = 5000
             Socket.GetStream.WriteByte(b.Length)
             Socket.GetStream.Write(b, 0, b.Length)
 
             Socket.GetStream.ReadTimeout = 5000
-            Dim X As Long = 0
+            Dim Count As Long = 0
             Dim Read_Int As Long
 
             Do
 
                 Read_Int = Socket.GetStream.ReadByte()
 
-                If X = 0 AndAlso Read_Int = 0 Then
+                If Count = 0 AndAlso Read_Int = 0 Then
                     Socket.Client.Disconnect(True)
                     Socket.Close()
                     Exit Sub
                 ElseIf Read_Int < 0 Then
                     Exit Do
                 End If
-                ReDim Preserve b(X)
-                b(X) = Read_Int
-                X += 1
+                ReDim Preserve b(Count)
+                b(Count) = Read_Int
+                Count += 1
             Loop
-        Catch ex0 As Exception
-            MsgBox(ex0.Message)
+        Catch ex As Exception
+            MsgBox(ex.Message)
             Socket.Close()
             Exit Sub
         End Try
         Socket.Close()
 
-        Dim jsonstr As String = CO.GetString(b).Replace(Chr(13), "")
+        Dim jsonstr As String = UTF8.GetString(b).Replace(Chr(13), "")
 
         Dim Part() = jsonstr.Split(Chr(10))(0).Split(":")
 
@@ -444,10 +444,10 @@ EndLaunch:
         Dim NewFileType As FileType = Part(4)
 
         Dim NewUrl As String = Part(5)
-        Dim EX As Long = 6
-        Do Until Part.Length = EX
-            NewUrl += ":" & Part(EX)
-            EX += 1
+        Dim PartIndex As Long = 6
+        Do Until Part.Length = PartIndex
+            NewUrl += ":" & Part(PartIndex)
+            PartIndex += 1
         Loop
 
         Select Case NewFileType
@@ -466,8 +466,8 @@ EndLaunch:
                     If cZip.Unzip(".minecraft/temp/MCBN/Update.zip",
                                 "./", ClsZip.Mode.Unzip) Then
 
-                        Dim l As New Process
-                        With l.StartInfo
+                        Dim Updater As New Process
+                        With Updater.StartInfo
                             .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                             .Arguments = "updatesuc"
                             .FileName = "./MCLauncherBN.exe"
@@ -475,7 +475,7 @@ EndLaunch:
                         End With
 
 
-                        l.Start()
+                        Updater.Start()
                         Process.GetCurrentProcess.Kill()
 
                     Else
@@ -493,14 +493,14 @@ EndLaunch:
                 d.Start()
 
                 If d.Suc Then
-                    Dim l As New Process
-                    With l.StartInfo
+                    Dim Updater As New Process
+                    With Updater.StartInfo
                         .WorkingDirectory = My.Computer.FileSystem.CurrentDirectory
                         .Arguments = "updatesuc"
                         .FileName = "./MCLauncherBN.exe"
 
                     End With
-                    l.Start()
+                    Updater.Start()
                     Process.GetCurrentProcess.Kill()
 
                 End If
