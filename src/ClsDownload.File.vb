@@ -6,7 +6,7 @@ Partial Public Class ClsDownload
     ''' <summary>
     ''' Downloads Url to SavePath in ThreadCount ranged parts, each on its own thread, written into
     ''' SavePath &amp; ".dlx"; DownTimerUp renames that file once every byte has arrived. A file whose
-    ''' length the server does not give is one part of &amp;H7FFFFFFF, finished when that part
+    ''' length the server does not give is one part of Integer.MaxValue bytes, finished when that part
     ''' completes. A failure raises DownloadAllCompleted with Cancelled set.
     ''' </summary>
     Public Sub DownloadFile(ByVal Url As String, ByVal SavePath As String, ByVal ThreadCount As Byte, ByVal MaxRetryTime As Byte, ByVal Cookie As String)
@@ -21,7 +21,7 @@ Partial Public Class ClsDownload
         Try
             Dim Req As HttpWebRequest = WebRequest.Create(Url)
             Req.Method = "HEAD"
-            Req.Timeout = 5000
+            Req.Timeout = TimeOut
             Req.UserAgent = "raldalia"
             If Cookie <> "" Then Req.Headers.Add(HttpRequestHeader.Cookie, Cookie)
             Using Res As WebResponse = Req.GetResponse()
@@ -33,7 +33,7 @@ Partial Public Class ClsDownload
             Exit Sub
         End Try
         If FileLenth < 0 Then
-            FileLenth = &H7FFFFFFF
+            FileLenth = Integer.MaxValue
             ThreadCount = 1
         End If
         ' Parts and their counters are numbered from 1; DT holds one thread a part from 0.

@@ -117,7 +117,7 @@ Cmp:
             End If
             My.Computer.FileSystem.RenameFile(DownInfo(1).SavePath, Left(Fn, Fn.Length - 4))
             RaiseEvent DownloadAllCompleted(New System.ComponentModel.AsyncCompletedEventArgs(Nothing, False, True))
-        ElseIf Me.FileLenth = 2147483647 AndAlso Me.Suc(1) Then
+        ElseIf Me.FileLenth = Integer.MaxValue AndAlso Me.Suc(1) Then
             If StartEnd Then Exit Sub
             StartEnd = True
             GoTo Cmp
@@ -207,7 +207,7 @@ Cmp:
         While True
             Dim Lenth As Long = 0
             Dim HWReq As HttpWebRequest = WebRequest.Create(Url)
-            HWReq.Timeout = 5000
+            HWReq.Timeout = TimeOut
             HWReq.AllowAutoRedirect = True
             Dim FinalValue As Integer
             Dim HWRes As WebResponse
@@ -232,7 +232,7 @@ Cmp:
                     RaiseEvent DownloadStringCompleted(New DownloadStringCompletedEventArgs(Nothing, True, ""))
                     Exit Sub
                 End If
-                HWRes.GetResponseStream.ReadTimeout = 5000
+                HWRes.GetResponseStream.ReadTimeout = TimeOut
                 Dim GetHtml As Integer
                 ' -1 means no Content-Length. Bytes are read until end of stream, with a longer read
                 ' timeout.
@@ -298,22 +298,22 @@ Cmp:
                 FileHwReq = WebRequest.Create(DR.Url)
                 If AbortDownLoadF Then Exit Sub
                 With FileHwReq
-                    .Timeout = 5000
+                    .Timeout = TimeOut
                     .Accept = "*/*"
                     .UserAgent = "raldalia"
-                    If .Timeout <> 5000 Then .Timeout = 5000
+                    If .Timeout <> TimeOut Then .Timeout = TimeOut
                     ' AddRange is inclusive: Range 0 and Lenth 1000 request bytes 0 to 999.
                     .AddRange(DR.Range, DR.Range + DR.Lenth - 1)
                     If Cookie <> "" Then .Headers.Add(HttpRequestHeader.Cookie, Cookie)
                 End With
                 DR.Response = CType(FileHwReq.GetResponse(), HttpWebResponse)
-                If DR.Response.GetResponseStream.ReadTimeout <> 5000 Then DR.Response.GetResponseStream.ReadTimeout = 5000
-                If DR.Response.GetResponseStream.WriteTimeout <> 5000 Then DR.Response.GetResponseStream.WriteTimeout = 5000
+                If DR.Response.GetResponseStream.ReadTimeout <> TimeOut Then DR.Response.GetResponseStream.ReadTimeout = TimeOut
+                If DR.Response.GetResponseStream.WriteTimeout <> TimeOut Then DR.Response.GetResponseStream.WriteTimeout = TimeOut
                 If AbortDownLoadF Then Exit Sub
                 ' If the server sent the whole file instead of the range, or the size is unknown,
                 ' the part restarts as the whole file from offset 0. More than three such restarts
                 ' in a row give up. DownLoadFileMain resets the count.
-                If DR.Response.ContentLength = Me.FileLenth Or DR.Lenth = &H7FFFFFFF Then
+                If DR.Response.ContentLength = Me.FileLenth Or DR.Lenth = Integer.MaxValue Then
                     Me.Retrytimeout += 1
                     If Me.Retrytimeout > 3 Then
                         RaiseEvent DownloadCompleted(0, New System.ComponentModel.AsyncCompletedEventArgs(New Exception(language.LangStr(14)), True, False))
@@ -359,7 +359,7 @@ Cmp:
                 ' A zero-byte read before the part is complete is an error, except when the size
                 ' is unknown and end of stream means done.
                 If ReadL = 0 Then
-                    If Dr2.Lenth = &H7FFFFFFF Then
+                    If Dr2.Lenth = Integer.MaxValue Then
                         Exit While
                     Else
                         Throw New Exception
@@ -369,7 +369,7 @@ Cmp:
                     Dim Flushed = Ms.Length
                     WriteBlock(Dr2.SavePath, Ms.ToArray, Dr2.Range, Flushed)
                     ' An unknown-size part keeps its marker, so end of stream still ends it.
-                    If Dr2.Lenth <> &H7FFFFFFF Then Dr2.Lenth -= Flushed
+                    If Dr2.Lenth <> Integer.MaxValue Then Dr2.Lenth -= Flushed
                     Dr2.Range += Flushed
                     Dr2.LastLenth += Flushed
                     Ms.Dispose()
@@ -389,7 +389,7 @@ Cmp:
             End Try
             ' An unknown-size part cannot resume, so it restarts through DownloadRange, which
             ' begins again at offset 0.
-            If Dr2.Lenth = &H7FFFFFFF Then
+            If Dr2.Lenth = Integer.MaxValue Then
                 Ms.Close()
                 AllTimeOut += 1
                 DownloadRange(Dr2)

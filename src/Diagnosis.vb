@@ -74,8 +74,8 @@ Public Class Diagnosis
             ListBox1.Items.Add(language.LangStr(17))
             Dim Tc As New TcpClient
             ' These timeouts cover stream reads and writes, not Connect.
-            Tc.ReceiveTimeout = 5000
-            Tc.SendTimeout = 5000
+            Tc.ReceiveTimeout = TimeOut
+            Tc.SendTimeout = TimeOut
             Try
                 Tc.Connect(UpdateURL, 8)
                 Application.DoEvents()

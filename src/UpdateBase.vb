@@ -111,12 +111,12 @@ Module UpdateBase
                 End If
                 Thread.Sleep(10)
             End While
-            tcp.Client.SendTimeout = 5000
+            tcp.Client.SendTimeout = TimeOut
             bytx = BaseMain.UTF8.GetBytes("US:MCBNLite:" & Application.ProductVersion & ":" & language.lang)
-            tcp.GetStream.WriteTimeout = 5000
+            tcp.GetStream.WriteTimeout = TimeOut
             tcp.GetStream.WriteByte(bytx.Length)
             tcp.GetStream.Write(bytx, 0, bytx.Length)
-            tcp.GetStream.ReadTimeout = 5000 ' receive message
+            tcp.GetStream.ReadTimeout = TimeOut ' receive message
             ReDim bytx(0)
             tmpint = 0
             Try

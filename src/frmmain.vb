@@ -406,11 +406,11 @@ EndLaunch:
             Socket.Connect(UpdateURL, 8)
 
             b = UTF8.GetBytes("US:MCBN:3.0:zh-CN")
-            Socket.GetStream.WriteTimeout = 5000
+            Socket.GetStream.WriteTimeout = TimeOut
             Socket.GetStream.WriteByte(b.Length)
             Socket.GetStream.Write(b, 0, b.Length)
 
-            Socket.GetStream.ReadTimeout = 5000
+            Socket.GetStream.ReadTimeout = TimeOut
             Dim Count As Long = 0
             Dim Read_Int As Long
 
